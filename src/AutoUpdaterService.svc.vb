@@ -1,0 +1,234 @@
+Option Compare Text
+
+Imports System.Data.SqlClient
+Imports System.Net.Http
+Imports System.Web
+Imports CURD.DAC
+Imports CURD.Metadata
+Imports CURD.SqlServerSyntax
+Imports OBRIVIA.WelveTias.GenDictionaryFunctionality
+Imports Microsoft.Web.Administration
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+Imports NuGet.Common
+Imports NuGet.Configuration
+Imports NuGet.Packaging
+Imports NuGet.PackageManagement
+Imports NuGet.Protocol
+Imports NuGet.Protocol.Core.Types
+Imports NuGet.Versioning
+Imports System.Configuration
+Imports System.Data.Common
+Imports System.IO
+Imports System.Net.Mail
+Imports System.Runtime.InteropServices
+Imports System.ServiceModel
+Imports System.ServiceProcess
+Imports System.Threading
+Imports System.Web.Configuration
+
+Partial Public Class AutoUpdaterService
+
+    Private Sub moveDirectoryAbsolute(originPath As String, destPath As String)
+
+        Dim s As String = Nothing
+        Try
+            Try
+                Dim retryNumber As Integer = 0
+                Dim success As Boolean = False
+                Do
+                    Try
+                        ' Directory.Move fails when the target already exists, so an existing
+                        ' destination has the origin's contents copied into it instead.
+                        If Directory.Exists(destPath) Then
+                            CopyAll(New DirectoryInfo(originPath), New DirectoryInfo(destPath))
+                        Else
+                            Directory.Move(originPath, destPath)
+                        End If
+
+                        success = True
+                    Catch ex2 As Exception
+                        retryNumber += 1
+                        ' The delay also runs after the last failure. A retry setting of N allows
+                        ' up to N+1 attempts before the error is rethrown.
+                        Thread.Sleep(My.Settings.IOOperationDelayMilliSeconds)
+                        If retryNumber > My.Settings.IOOperationRetryNumber Then
+                            Throw ex2
+                        End If
+                    End Try
+                Loop Until success
+
+            Catch ex As Exception
+                ' Once the retries are used up, the processes holding handles under the origin are
+                ' listed, logged and ended, and then one more move is tried.
+                s = ""
+
+                Dim ll = getFileHandles(originPath, True)
+                For Each fi In ll
+                    s += "Process " + fi.pid.ToString() + " (" + fi.name + ") locks " + fi.path + vbCrLf
+                Next
+                Log("AutoUpdaterService.deleteDirectoryAbsolute.Error trying to move directory " & originPath & " to " & destPath & ".getFileHandles Info=" & s, EventLogEntryType.Warning)
+
+                For Each fi In ll
+                    Dim p As Process = Process.GetProcessById(fi.pid)
+                    ' "." means the process is on this machine. Any other process is ended by name
+                    ' through WMI, which ends every process with that name there.
+                    If p.MachineName = "." Then
+                        localProcessKill(p)
+                    Else
+                        remoteProcessKill(p.MachineName, "", "", p.ProcessName)
+                    End If
+                Next
+
+                Try
+                    Thread.Sleep(2000)
+                    Directory.Move(originPath, destPath)
+                Catch ex1 As Exception
+                    ' The reported error pairs the lock report with the first failure's message,
+                    ' not with the last attempt's.
+                    Throw New Exception(s & ex.Message)
+                End Try
+
+            End Try
+
+        Catch ex As Exception
+            ' Each failure is logged here once with the full exception, then passed on to the
+            ' caller.
+            s = "WelveTia.moveDirectoryAbsolute.OriginPath={0}.DestinationPath={1}.Error:{2}"
+            s = String.Format(s, originPath, destPath, ex.ToString())
+            Log(s, EventLogEntryType.Error)
+            Throw ex
+        End Try
+    End Sub
+
+    Private Function getFileHandles(filePath As String, IncludeW3wp As Boolean) As List(Of handleInfo)
+
+
+        Dim myProcess As Process = Nothing
+        Try
+            Dim p As Integer = Process.GetCurrentProcess().Id
+            Dim myProcessInfo As ProcessStartInfo = New ProcessStartInfo()
+            myProcessInfo.FileName = "handle.exe"
+            ' -accepteula stops the licence prompt from blocking a run that has no window.
+            myProcessInfo.Arguments = "-accepteula " & filePath
+            myProcessInfo.UseShellExecute = False
+            myProcessInfo.RedirectStandardOutput = True
+            myProcessInfo.CreateNoWindow = True
+            myProcess = New Process()
+            myProcess.StartInfo = myProcessInfo
+            myProcess.Start()
+            Dim val As List(Of handleInfo) = New List(Of handleInfo)()
+
+            ' The output is read to the end before the process is disposed.
+            Do Until myProcess.StandardOutput.EndOfStream
+                Dim s As String = myProcess.StandardOutput.ReadLine()
+
+                ' A line such as "w3wp.exe pid: 1234 type: File 1A4: C:\site\a.dll" gives the name
+                ' "w3wp.exe", the pid 1234 and the path "C:\site\a.dll".
+                If s.Length > 0 AndAlso s.Contains("pid:") Then
+                    Dim x As handleInfo
+                    x.name = s.Substring(0, s.IndexOf("pid:")).Trim()
+                    s = s.Substring(s.IndexOf("pid:") + 4).TrimStart()
+                    x.pid = CInt(s.Substring(0, s.IndexOf("type:")).Trim())
+                    s = s.Substring(s.IndexOf("type:") + 5).TrimStart()
+                    ' This drops the handle value up to its colon, leaving only the path.
+                    s = s.Substring(s.IndexOf(":") + 1).Trim()
+                    x.path = s
+                    Dim flag As Boolean = False
+
+                    ' The list keeps one entry per pid, so a process holding several files is
+                    ' ended only once.
+                    For Each hi As handleInfo In val
+
+                        If hi.pid = x.pid Then
+                            flag = True
+                            If x.path.Length >= hi.path.Length Then Exit For
+                            hi.path = x.path
+                            Exit For
+                        End If
+
+                    Next
+
+                    ' The service's own pid is skipped so that it never ends itself.
+                    If flag = False AndAlso x.pid <> p AndAlso (IncludeW3wp Or Not x.name.ToLower().Contains("w3wp")) Then
+                        val.Add(x)
+                    End If
+                End If
+            Loop
+
+            Return val
+        Catch ex As Exception
+            Throw ex
+        Finally
+            If myProcess IsNot Nothing Then
+                myProcess.Dispose()
+            End If
+        End Try
+
+    End Function
+
+    Private Sub localProcessKill(p As Process)
+        Try
+            Log("AutoUpdaterService.localProcessKill.Killing process:" & p.ToString(), EventLogEntryType.Information)
+            p.Kill()
+            Log("AutoUpdaterService.localProcessKill.Killed process:" & p.ToString(), EventLogEntryType.Information)
+        Catch ex As Exception
+            Log("AutoUpdaterService.localProcessKill.Error:" & ex.ToString(), EventLogEntryType.Error)
+        End Try
+    End Sub
+
+    Private Sub remoteProcessKill(computerName As String, fullUserName As String, pword As String, processName As String)
+        Try
+            Dim oConnOptions As New System.Management.ConnectionOptions
+            oConnOptions.Username = fullUserName
+            oConnOptions.Password = pword
+
+            Dim oMgmtScope As New System.Management.ManagementScope("\\" & computerName & "\root\cimv2", oConnOptions)
+            ' Backslashes and quotes are escaped so the name stays inside the WQL string literal.
+            Dim safeProcessName As String = If(processName, "").Replace("\", "\\").Replace("'", "\'")
+            Dim query As New System.Management.SelectQuery("select * from Win32_process where name = '" + safeProcessName + "'")
+            Using searcher As New System.Management.ManagementObjectSearcher(oMgmtScope, query)
+
+                For Each obj As System.Management.ManagementObject In searcher.Get
+                    Dim s As String = obj.ToString
+                    Log("AutoUpdaterService.remoteProcessKill.Terminating process:" & s, EventLogEntryType.Information)
+                    obj.InvokeMethod("Terminate", Nothing)
+                    obj.Dispose()
+                    Log("AutoUpdaterService.remoteProcessKill.Terminating process:" & s, EventLogEntryType.Information)
+                Next
+
+            End Using
+        Catch ex As Exception
+            Log("AutoUpdaterService.remoteProcessKill.Error:" & ex.ToString(), EventLogEntryType.Error)
+            Throw ex
+        End Try
+    End Sub
+
+    Private Function getConfigurationWebConfig(app As Application) As Configuration.Configuration
+
+        ' The first virtual directory's physical path is taken as the application root.
+        Dim f As New FileInfo(app.VirtualDirectories.First.PhysicalPath + "\Web.config")
+        Dim vdm As New VirtualDirectoryMapping(f.DirectoryName, True, f.Name)
+        'Open the Web.config file with the given file mapping.
+        Dim wcfm As WebConfigurationFileMap = New WebConfigurationFileMap()
+        ' Mapping that folder to "/" lets its Web.config be opened straight from disk.
+        wcfm.VirtualDirectories.Add("/", vdm)
+
+        Return WebConfigurationManager.OpenMappedWebConfiguration(wcfm, "/")
+
+    End Function
+
+    ''' <summary>
+    ''' These values match the Win32 Restart Manager RM_APP_TYPE values.
+    ''' </summary>
+    Private Enum RM_APP_TYPE
+        RmUnknownApp = 0
+        RmMainWindow = 1
+        RmOtherWindow = 2
+        RmService = 3
+        RmExplorer = 4
+        RmConsole = 5
+        RmCritical = 1000
+    End Enum
+
+End Class

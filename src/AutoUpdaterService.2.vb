@@ -215,6 +215,23 @@ Partial Public Class AutoUpdaterService
         Next
         Return sb.ToString().Normalize(System.Text.NormalizationForm.FormC)
     End Function
+
+    ''' <summary>
+    ''' The database of a version installed beside the current one: for project "Shop", version
+    ''' "1.4.0" and dacpac "Sales", "Shop_1_4_0_Sales"; with no dacpac (the configuration
+    ''' database), "Shop_1_4_0".
+    ''' </summary>
+    Private Shared Function getNewDatabaseName(internalProjectName As String, version As String, dacPacName As String) As String
+        Return internalProjectName & "_" & version.Replace(".", "_") & If(String.IsNullOrEmpty(dacPacName), "", "_" & dacPacName)
+    End Function
+
+    ''' <summary>
+    ''' The database of a version moved aside. It is the name the version had beside the current
+    ''' one, so a version moved aside can be made current again and deleted like any other.
+    ''' </summary>
+    Private Shared Function getOldDatabaseName(internalProjectName As String, version As String, dacPacName As String) As String
+        Return getNewDatabaseName(internalProjectName, version, dacPacName)
+    End Function
 #End Region
 
 

@@ -129,6 +129,35 @@ Partial Public Class AutoUpdaterService
     End Sub
 
     ''' <summary>
+    ''' The side-by-side path of a version, as getInstalledVersions lists it: "/Shop_1_2_0".
+    ''' </summary>
+    Private Shared Function getOldVirtualPath(internalProjectName As String, version As String) As String
+        Return "/" & internalProjectName & "_" & version.Replace(".", "_")
+    End Function
+
+    ''' <summary>
+    ''' The folder of a version beside the current one's: for "...\Shop\" and 1.2.0,
+    ''' "...\Shop_1_2_0".
+    ''' </summary>
+    Private Shared Function getOldPhysicalPath(currentDir As DirectoryInfo, internalProjectName As String, version As String) As String
+        Return Path.Combine(currentDir.Parent.FullName, internalProjectName & "_" & version.Replace(".", "_"))
+    End Function
+
+    ''' <summary>
+    ''' True, with Cfg waiting for the caller's answer and the warning in its text, when the switch
+    ''' needs confirmation: a new version lower than the current one, whose databases are older
+    ''' than the current data. The caller confirms by calling again with forceUpdate.
+    ''' </summary>
+    Private Function checkSetVersionWarnings(projectName As String, siteName As String, currentPhysicalPath As String, currentVirtualPath As String, packageName As String, currentVersion As String, newVersion As String) As Boolean
+        If New Version(newVersion) < New Version(currentVersion) Then
+            Cfg.StatusText = "Version " & newVersion & " is lower than the current version " & currentVersion & ": its databases are older than the current data. Call again with forceUpdate to switch."
+            Cfg.State = AutoUpdaterState.eStateWaitingForResponse
+            Return True
+        End If
+        Return False
+    End Function
+
+    ''' <summary>
     ''' Switches the site to the new version. Deletes the leftovers of the previous old version,
     ''' renames the current database to the old name and the new one to the current name, moves the
     ''' folders, rewrites both configurations and restarts the pool.

@@ -460,6 +460,26 @@ Partial Class AutoUpdaterService
 
 
     ''' <summary>
+    ''' The reverse of doSetCurrentVersion_doCopyNewFiles: the new release's files go back from the
+    ''' current path to their own folder. When the current path no longer exists, the move is
+    ''' skipped.
+    ''' </summary>
+    Private Sub doSetCurrentVersion_undoCopyNewFiles(srvMgr As Microsoft.Web.Administration.ServerManager, siteName As String, appPoolName As String, currentPhysicalPath As String, newPhysicalPath As String)
+        Dim eMsg As String = Nothing
+        Try
+            eMsg = "WelveTia.doSetCurrentVersion_undoCopyNewFiles.Enter:siteName={0};appPoolName={1};currentPhysicalPath={2};newPhysicalPath={3}"
+            eMsg = String.Format(eMsg, siteName, appPoolName, currentPhysicalPath, newPhysicalPath)
+            Log(eMsg, EventLogEntryType.Information)
+            If Directory.Exists(currentPhysicalPath) Then
+                moveDirectoryAbsolute(currentPhysicalPath, newPhysicalPath)
+            End If
+        Catch ex As Exception
+            Throw New FaultException(ex.Message)
+        End Try
+    End Sub
+
+
+    ''' <summary>
     ''' Reverses the path and folder move of the forward step. Only ConfConnectionString is set
     ''' back to oldDBName here.
     ''' </summary>

@@ -101,6 +101,76 @@ Partial Public Class AutoUpdaterService
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Deletes a folder with the same retries and handling of locking processes as
+    ''' moveDirectoryAbsolute. A folder that isn't there is no error.
+    ''' </summary>
+    Private Sub deleteDirectoryAbsolute(path As String)
+
+        Dim s As String = Nothing
+        Try
+            Try
+                Dim retryNumber As Integer = 0
+                Do Until Not Directory.Exists(path)
+                    Try
+                        Directory.Delete(path, True)
+                    Catch ex2 As Exception
+                        retryNumber += 1
+                        Thread.Sleep(My.Settings.IOOperationDelayMilliSeconds)
+                        If retryNumber > My.Settings.IOOperationRetryNumber Then
+                            Throw ex2
+                        End If
+                    End Try
+                Loop
+
+            Catch ex As Exception
+                s = ""
+
+                Dim ll = getFileHandles(path, True)
+                For Each fi In ll
+                    s += "Process " + fi.pid.ToString() + " (" + fi.name + ") locks " + fi.path + vbCrLf
+                Next
+                Log("AutoUpdaterService.deleteDirectoryAbsolute.Error trying to delete directory " & path & ".getFileHandles Info=" & s, EventLogEntryType.Warning)
+
+                For Each fi In ll
+                    Dim p As Process = Process.GetProcessById(fi.pid)
+                    If p.MachineName = "." Then
+                        localProcessKill(p)
+                    Else
+                        remoteProcessKill(p.MachineName, "", "", p.ProcessName)
+                    End If
+                Next
+
+                Try
+                    Thread.Sleep(2000)
+                    Directory.Delete(path, True)
+                Catch ex1 As Exception
+                    Throw New Exception(s & ex.Message)
+                End Try
+
+            End Try
+
+        Catch ex As Exception
+            s = "WelveTia.deleteDirectoryAbsolute.Path={0}.Error:{1}"
+            s = String.Format(s, path, ex.ToString())
+            Log(s, EventLogEntryType.Error)
+            Throw ex
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Copies a folder's files and subfolders into a folder that exists, replacing files of the
+    ''' same name.
+    ''' </summary>
+    Private Sub CopyAll(source As DirectoryInfo, target As DirectoryInfo)
+        For Each fi As FileInfo In source.GetFiles()
+            fi.CopyTo(Path.Combine(target.FullName, fi.Name), True)
+        Next
+        For Each sourceSubDir As DirectoryInfo In source.GetDirectories()
+            CopyAll(sourceSubDir, target.CreateSubdirectory(sourceSubDir.Name))
+        Next
+    End Sub
+
     Private Function getFileHandles(filePath As String, IncludeW3wp As Boolean) As List(Of handleInfo)
 
 
@@ -204,7 +274,7 @@ Partial Public Class AutoUpdaterService
         End Try
     End Sub
 
-    Private Function getConfigurationWebConfig(app As Application) As Configuration.Configuration
+    Private Function getConfigurationWebConfig(app As Application) As System.Configuration.Configuration
 
         ' The first virtual directory's physical path is taken as the application root.
         Dim f As New FileInfo(app.VirtualDirectories.First.PhysicalPath + "\Web.config")

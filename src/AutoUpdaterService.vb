@@ -29,11 +29,6 @@ Imports System.Linq
 Partial Public Class AutoUpdaterService
     Implements IAutoUpdaterService
 
-    ''' <summary>
-    ''' This is shared, so every instance and every call writes the same status and progress fields.
-    ''' </summary>
-    Friend Shared Cfg As AutoUpdateServiceConfig
-
     Private Sub doUpdateNewVersion_BackupAndRestoreDatamodel(ByRef model As ObriviaDataModel, newVersion As String, internalProjectName As String)
         Try
             Dim StartTime = DateTime.Now

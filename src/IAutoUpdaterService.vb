@@ -98,3 +98,48 @@ Public Enum AutoUpdateOperation
     eOperationUpdateApplication = 2
 
 End Enum
+
+<DataContract()>
+Public Class AutoUpdaterCheckInfo
+    <DataMember()>
+    Public LastVersion As String
+    <DataMember()>
+    Public ReleaseNotes As String
+End Class
+
+''' <summary>
+''' What checkUpdateProgress returns: where the running operation is.
+''' </summary>
+<DataContract()>
+Public Class AutoUpdaterUpdateInfo
+    <DataMember()>
+    Public State As AutoUpdaterState
+    <DataMember()>
+    Public Status As AutoUpdaterStatus
+    <DataMember()>
+    Public Progress As Integer
+    <DataMember()>
+    Public StatusText As String
+    <DataMember()>
+    Public ErrorMessage As String
+End Class
+
+<DataContract()>
+Public Class VersionInfo
+    <DataMember()>
+    Public IsCurrent As Boolean
+    <DataMember()>
+    Public IsUpdate As Boolean
+    <DataMember()>
+    Public IsOld As Boolean
+    <DataMember()>
+    Public IsNew As Boolean
+    <DataMember()>
+    Public VersionNumber As String
+    <DataMember()>
+    Public VirtualPath As String
+    <DataMember()>
+    Public DatabaseName As String
+    <DataMember()>
+    Public ReleaseNotes As String
+End Class

@@ -1,0 +1,60 @@
+Imports System.IO
+Imports System.ServiceModel
+Imports NuGet.Packaging
+Imports NuGet.Versioning
+Imports Xunit
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Hosts the program's AutoUpdaterService in a ServiceHost on loopback, as OnStart does, and
+''' gives a WCF client for it, a scratch folder and a local package feed.
+''' </summary>
+Public Class ServiceFixture
+    Implements IDisposable
+
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "welvetias-tests-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Feed As String = Path.Combine(Root, "feed")
+    Public ReadOnly Host As ServiceHost
+    Public ReadOnly Client As IAutoUpdaterService
+    Private ReadOnly Address As String = "http://127.0.0.1:" & (18000 + New Random().Next(1000)).ToString() & "/AutoUpdaterService"
+
+    Public Sub New()
+        Directory.CreateDirectory(Feed)
+        Host = New ServiceHost(New AutoUpdaterService())
+        Host.AddServiceEndpoint(GetType(IAutoUpdaterService), New BasicHttpBinding(), Address)
+        Host.Open()
+        Client = New ChannelFactory(Of IAutoUpdaterService)(New BasicHttpBinding(), Address).CreateChannel()
+    End Sub
+
+    ''' <summary>Writes a package into the feed; files maps a path in the package to its text.</summary>
+    Public Sub AddPackage(id As String, version As String, releaseNotes As String, Optional files As Dictionary(Of String, String) = Nothing)
+        Dim builder As New PackageBuilder()
+        builder.Id = id
+        builder.Version = NuGetVersion.Parse(version)
+        builder.Description = id
+        builder.Authors.Add("tests")
+        builder.ReleaseNotes = releaseNotes
+        If files Is Nothing Then files = New Dictionary(Of String, String) From {{"content/readme.txt", id}}
+        For Each f In files
+            Dim bytes = Text.Encoding.UTF8.GetBytes(f.Value)
+            builder.Files.Add(New PhysicalPackageFile(New MemoryStream(bytes)) With {.TargetPath = f.Key})
+        Next
+        Using s = File.Create(Path.Combine(Feed, id & "." & version & ".nupkg"))
+            builder.Save(s)
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Close()
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+<CollectionDefinition("service")>
+Public Class ServiceCollection
+    Implements ICollectionFixture(Of ServiceFixture)
+End Class

@@ -401,6 +401,11 @@ Partial Public Class AutoUpdaterService
                             Next
 
 
+                            'Importante il controllo sulla non nullità perché viene fatta una chiamata interna in fase di update
+                            If Cfg.DataModels Is Nothing Then
+                                loadDataModelsConfig(ConnStr, siteName, currentVirtualPath)
+                            End If
+
                             ' The IIS application is removed and committed before the folder,
                             ' databases and packages are deleted. If a later step fails, the
                             ' application is already gone, so retrying the same version ends in
@@ -409,11 +414,6 @@ Partial Public Class AutoUpdaterService
                             SrvMgr.CommitChanges()
 
                             deleteDirectoryAbsolute(OldPhysicalPath)
-
-                            'Importante il controllo sulla non nullità perché viene fatta una chiamata interna in fase di update
-                            If Cfg.DataModels Is Nothing Then
-                                loadDataModelsConfig(ConnStr, siteName, currentVirtualPath)
-                            End If
 
                             doDeleteDatabase(MasterConnString, DbName)
                             ' Every data model flagged UpdateDataModel has its own versioned
@@ -429,7 +429,7 @@ Partial Public Class AutoUpdaterService
                             Dim lastVersion As NuGetVersion = Nothing
                             ' The local feed is the "packages" folder under the service's base
                             ' directory, given as a file URI with forward slashes.
-                            Dim nugetSource As PackageSource = New PackageSource("file://" + AppDomain.CurrentDomain.BaseDirectory.Replace("\", "/") + "packages")
+                            Dim nugetSource As PackageSource = New PackageSource("file://" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "packages").Replace("\", "/"))
                             Dim providers As List(Of Lazy(Of INuGetResourceProvider)) = New List(Of Lazy(Of INuGetResourceProvider))()
                             providers.AddRange(Repository.Provider.GetCoreV3()) ' Add v3 API support
                             Dim source As SourceRepository = New SourceRepository(nugetSource, providers)
@@ -499,9 +499,9 @@ Partial Public Class AutoUpdaterService
         ' The root gets exactly one trailing backslash. A candidate must resolve under it and be
         ' longer than it, so the root itself is rejected. "packages\..\x" resolves outside and is
         ' rejected. "packagesX" fails the prefix test. The comparison ignores case.
-        Dim root As String = Path.GetFullPath(baseFolder).TrimEnd("\"c) & "\"
+        Dim root As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
         Dim full As String = Path.GetFullPath(candidate)
-        Return full.StartsWith(root, StringComparison.OrdinalIgnoreCase) AndAlso full.TrimEnd("\"c).Length > root.Length
+        Return full.StartsWith(root, StringComparison.OrdinalIgnoreCase) AndAlso full.TrimEnd(Path.DirectorySeparatorChar).Length > root.Length
     End Function
 
     Private Sub doDeleteDatabase(ByVal connectionString As String, ByVal DbName As String)

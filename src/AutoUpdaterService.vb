@@ -150,6 +150,8 @@ Partial Public Class AutoUpdaterService
 
             'Update Dacpac
             service = New DacServices(model.ConnectionString)
+            AddHandler service.ProgressChanged, AddressOf DacService_ProgressChanged
+            AddHandler service.Message, AddressOf DacService_Message
             Dim options As New DacDeployOptions
             ' Deploy as an incremental upgrade of the existing database rather than dropping and
             ' recreating it.

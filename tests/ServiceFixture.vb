@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports System.ServiceModel
 Imports System.Xml.Linq
@@ -19,11 +20,16 @@ Public Class ServiceFixture
     Public ReadOnly IisStore As String = Path.Combine(Root, "iis.xml")
     Public ReadOnly Host As ServiceHost
     Public ReadOnly Client As IAutoUpdaterService
+    Public ReadOnly SqlPort As Integer = 19000 + New Random().Next(1000)
     Private ReadOnly Address As String = "http://127.0.0.1:" & (18000 + New Random().Next(1000)).ToString() & "/AutoUpdaterService"
 
     Public Sub New()
         Directory.CreateDirectory(Feed)
         Environment.SetEnvironmentVariable("WELVETIAS_IIS_STORE", IisStore)
+        Dim listener As New Global.WelveTias.SqlServer.Listener(SqlPort, Path.Combine(Root, "sql"))
+        Dim t As New Threading.Thread(AddressOf listener.Run)
+        t.IsBackground = True
+        t.Start()
         Host = New ServiceHost(New AutoUpdaterService())
         Host.AddServiceEndpoint(GetType(IAutoUpdaterService), New BasicHttpBinding(), Address)
         Host.Open()
@@ -31,7 +37,7 @@ Public Class ServiceFixture
     End Sub
 
     ''' <summary>Writes a package into the feed; files maps a path in the package to its text.</summary>
-    Public Sub AddPackage(id As String, version As String, releaseNotes As String, Optional files As Dictionary(Of String, String) = Nothing)
+    Public Sub AddPackage(id As String, version As String, releaseNotes As String, Optional files As Dictionary(Of String, String) = Nothing, Optional folder As String = Nothing)
         Dim builder As New PackageBuilder()
         builder.Id = id
         builder.Version = NuGetVersion.Parse(version)
@@ -43,14 +49,16 @@ Public Class ServiceFixture
             Dim bytes = Text.Encoding.UTF8.GetBytes(f.Value)
             builder.Files.Add(New PhysicalPackageFile(New MemoryStream(bytes)) With {.TargetPath = f.Key})
         Next
-        Using s = File.Create(Path.Combine(Feed, id & "." & version & ".nupkg"))
+        Directory.CreateDirectory(If(folder, Feed))
+        Using s = File.Create(Path.Combine(If(folder, Feed), id & "." & version & ".nupkg"))
             builder.Save(s)
         End Using
     End Sub
 
     ''' <summary>
     ''' An IIS store with "Default Web Site" and the pool ShopPool, holding one application per
-    ''' {virtual path, folder name, configuration database}, each with its folder and Web.config.
+    ''' {virtual path, folder name, configuration database, then "Name=database" for each data
+    ''' model}, each with its folder and Web.config.
     ''' </summary>
     Public Sub WriteSite(ParamArray apps As String()())
         Dim site As New XElement("site", New XAttribute("name", "Default Web Site"))
@@ -61,6 +69,9 @@ Public Class ServiceFixture
             Dim config As New XElement("configuration",
                 New XElement("appSettings", New XElement("add", New XAttribute("key", "DisableCronJobs"), New XAttribute("value", "false"))),
                 New XElement("connectionStrings", New XElement("add", New XAttribute("name", "ConfConnectionString"), New XAttribute("connectionString", ConnectionString(app(2))), New XAttribute("providerName", "System.Data.SqlClient"))))
+            For Each model In app.Skip(3)
+                config.Element("connectionStrings").Add(New XElement("add", New XAttribute("name", model.Split("="c)(0)), New XAttribute("connectionString", ConnectionString(model.Split("="c)(1))), New XAttribute("providerName", "System.Data.SqlClient")))
+            Next
             config.Save(Path.Combine(folder, "Web.config"))
             site.Add(New XElement("application", New XAttribute("path", app(0)), New XAttribute("applicationPool", "ShopPool"),
                                   New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", folder))))
@@ -74,8 +85,41 @@ Public Class ServiceFixture
     End Function
 
     Public Function ConnectionString(database As String) As String
-        Return "Data Source=127.0.0.1;Initial Catalog=" & database & ";User ID=sa;Password=x"
+        Return "Data Source=127.0.0.1," & SqlPort & ";Initial Catalog=" & database & ";User ID=sa;Password=x"
     End Function
+
+    ''' <summary>Runs T-SQL on the SQL Server stand-in, with values as @p0, @p1...</summary>
+    Public Function Sql(text As String, ParamArray values As Object()) As DataTable
+        Using conn As New SqlConnection(ConnectionString("master"))
+            conn.Open()
+            Dim cmd As New SqlCommand(text, conn)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Dim table As New DataTable()
+            table.Load(cmd.ExecuteReader())
+            Return table
+        End Using
+    End Function
+
+    Public Sub DropDatabases()
+        For Each name In Databases().Where(Function(n) n <> "master")
+            Sql("DROP DATABASE [" & name & "]")
+        Next
+    End Sub
+
+    Public Function Databases() As List(Of String)
+        Return Sql("SELECT name FROM sys.databases").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
+    End Function
+
+    ''' <summary>A configuration database holding DbConnectionStrings, one row per {id, active, update, backup, dacpac}.</summary>
+    Public Sub CreateConfigurationDatabase(name As String, ParamArray models As Object()())
+        Sql("CREATE DATABASE [" & name & "]")
+        Sql("CREATE TABLE [" & name & "].dbo.DbConnectionStrings (ConnStringId NVARCHAR(50) NOT NULL, Active BIT NOT NULL, UpdateDataModel BIT NOT NULL, BackupDataModel BIT NOT NULL, IncludeCompositeObjects BIT NOT NULL, DacPacName NVARCHAR(100) NULL)")
+        For Each m In models
+            Sql("INSERT INTO [" & name & "].dbo.DbConnectionStrings VALUES (@p0, @p1, @p2, @p3, 1, @p4)", m)
+        Next
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Host.Close()

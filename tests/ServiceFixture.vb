@@ -37,16 +37,16 @@ Public Class ServiceFixture
     End Sub
 
     ''' <summary>Writes a package into the feed; files maps a path in the package to its text.</summary>
-    Public Sub AddPackage(id As String, version As String, releaseNotes As String, Optional files As Dictionary(Of String, String) = Nothing, Optional folder As String = Nothing)
+    Public Sub AddPackage(id As String, version As String, releaseNotes As String, Optional files As Dictionary(Of String, Object) = Nothing, Optional folder As String = Nothing)
         Dim builder As New PackageBuilder()
         builder.Id = id
         builder.Version = NuGetVersion.Parse(version)
         builder.Description = id
         builder.Authors.Add("tests")
         builder.ReleaseNotes = releaseNotes
-        If files Is Nothing Then files = New Dictionary(Of String, String) From {{"content/readme.txt", id}}
+        If files Is Nothing Then files = New Dictionary(Of String, Object) From {{"content/readme.txt", id}}
         For Each f In files
-            Dim bytes = Text.Encoding.UTF8.GetBytes(f.Value)
+            Dim bytes = If(TypeOf f.Value Is String, Text.Encoding.UTF8.GetBytes(CStr(f.Value)), CType(f.Value, Byte()))
             builder.Files.Add(New PhysicalPackageFile(New MemoryStream(bytes)) With {.TargetPath = f.Key})
         Next
         Directory.CreateDirectory(If(folder, Feed))
@@ -100,6 +100,50 @@ Public Class ServiceFixture
             table.Load(cmd.ExecuteReader())
             Return table
         End Using
+    End Function
+
+    ''' <summary>
+    ''' A dacpac whose model declares the table [dbo].[table] with the given {name, type} int or
+    ''' nvarchar columns, and postdeploy.sql when given.
+    ''' </summary>
+    Public Shared Function Dacpac(table As String, columns As String()(), Optional postDeploy As String = Nothing) As Byte()
+        Dim ns As XNamespace = "http://schemas.microsoft.com/sqlserver/dac/Serialization/2012/02"
+        Dim entries As New List(Of XElement)
+        For Each c In columns
+            Dim type As New XElement(ns + "Relationship", New XAttribute("Name", "Type"), New XElement(ns + "Entry", New XElement(ns + "References", New XAttribute("Name", "[" & c(1) & "]"))))
+            Dim specifier As New XElement(ns + "Relationship", New XAttribute("Name", "TypeSpecifier"), New XElement(ns + "Entry", New XElement(ns + "Element", New XAttribute("Type", "SqlTypeSpecifier"), type)))
+            entries.Add(New XElement(ns + "Entry", New XElement(ns + "Element", New XAttribute("Type", "SqlSimpleColumn"), New XAttribute("Name", "[dbo].[" & table & "].[" & c(0) & "]"), specifier)))
+        Next
+        Dim model As New XElement(ns + "DataSchemaModel", New XElement(ns + "Model",
+            New XElement(ns + "Element", New XAttribute("Type", "SqlTable"), New XAttribute("Name", "[dbo].[" & table & "]"),
+                New XElement(ns + "Relationship", New XAttribute("Name", "Columns"), entries))))
+        Using ms As New MemoryStream()
+            Using zip As New IO.Compression.ZipArchive(ms, IO.Compression.ZipArchiveMode.Create)
+                Using w As New StreamWriter(zip.CreateEntry("model.xml").Open())
+                    w.Write(model.ToString())
+                End Using
+                If postDeploy IsNot Nothing Then
+                    Using w As New StreamWriter(zip.CreateEntry("postdeploy.sql").Open())
+                        w.Write(postDeploy)
+                    End Using
+                End If
+            End Using
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ''' <summary>Follows the running operation until it ends, as the caller does.</summary>
+    Public Function WaitForOperation() As AutoUpdaterUpdateInfo
+        Dim deadline = DateTime.Now.AddSeconds(60)
+        Do
+            Dim info = Client.checkUpdateProgress()
+            If info.State <> AutoUpdaterState.eStateWorking OrElse DateTime.Now > deadline Then Return info
+            Threading.Thread.Sleep(100)
+        Loop
+    End Function
+
+    Public Function Columns(database As String, table As String) As List(Of String)
+        Return Sql("SELECT COLUMN_NAME FROM [" & database & "].INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = @p0", table).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
 
     Public Sub DropDatabases()

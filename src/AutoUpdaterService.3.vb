@@ -338,6 +338,14 @@ Partial Public Class AutoUpdaterService
             Dim exDesc As String = ""
 
             Try
+                ' The data models are renamed after stepRenamedNewDatabase, in no step of their own.
+                If autoUpdaterSetCurrentVersionStep >= AutoUpdaterSetCurrentVersionSteps.stepRenamedNewDatabase AndAlso autoUpdaterSetCurrentVersionStep < AutoUpdaterSetCurrentVersionSteps.stepModifiedNewConfig Then
+                    Try
+                        doSetCurrentVersion_undoRenameDataModels(normalizedProjectName, currentVersion, newVersion)
+                    Catch ex2 As Exception
+                        exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
+                    End Try
+                End If
                 Select Case autoUpdaterSetCurrentVersionStep
 
                     Case AutoUpdaterSetCurrentVersionSteps.stepRenamedCurrentDatabase

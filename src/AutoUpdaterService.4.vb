@@ -89,7 +89,7 @@ Partial Class AutoUpdaterService
                         ' The query is deferred, so Count and the (0) index each run it again
                         ' over Cfg.DataModels. The first match wins.
                         Dim myDataModelQ = From myDataModel In Cfg.DataModels
-                                           Where myDataModel.ConnectionString.ToLower().Equals(conStrObj.Name.ToLower())
+                                           Where myDataModel.Name.ToLower().Equals(conStrObj.Name.ToLower()) AndAlso myDataModel.UpdateDataModel AndAlso myDataModel.BackupDataModel
                                            Select myDataModel
                         If myDataModelQ.Count > 0 Then
                             Dim csb As DbConnectionStringBuilder
@@ -131,7 +131,7 @@ Partial Class AutoUpdaterService
                             conStrObj.Attributes("connectionString").Value = sqlcStr.ConnectionString
                         Else
                             Dim myDataModelQ = From myDataModel In Cfg.DataModels
-                                               Where myDataModel.ConnectionString.ToLower().Equals(conStrObj.Attributes("name").Value.ToLower())
+                                               Where myDataModel.Name.ToLower().Equals(conStrObj.Attributes("name").Value.ToLower()) AndAlso myDataModel.UpdateDataModel AndAlso myDataModel.BackupDataModel
                                                Select myDataModel
                             If myDataModelQ.Count > 0 Then
                                 Dim sqlcStr As SqlConnectionStringBuilder
@@ -267,7 +267,7 @@ Partial Class AutoUpdaterService
 
                 Else
                     Dim myDataModelQ = From myDataModel In Cfg.DataModels
-                                       Where myDataModel.ConnectionString.ToLower().Equals(conStrObj.Name.ToLower())
+                                       Where myDataModel.Name.ToLower().Equals(conStrObj.Name.ToLower())
                                        Select myDataModel
                     If myDataModelQ.Count > 0 Then
                         Dim csb As DbConnectionStringBuilder
@@ -384,6 +384,26 @@ Partial Class AutoUpdaterService
             ' that was run are in the log entry above.
             Throw New FaultException(ex.Message)
         End Try
+    End Sub
+
+
+    ''' <summary>
+    ''' Undo step for the data models: each one that the switch renamed aside takes back its name,
+    ''' and the new version's copy that had taken it gets its own back.
+    ''' </summary>
+    Private Sub doSetCurrentVersion_undoRenameDataModels(normalizedProjectName As String, currentVersion As String, newVersion As String)
+        If Cfg.DataModels Is Nothing Then Return
+        For Each dbItem As ObriviaDataModel In Cfg.DataModels.Where(Function(m) m.UpdateDataModel AndAlso m.BackupDataModel)
+            Dim oldDBName As String = getOldDatabaseName(normalizedProjectName, currentVersion, dbItem.DacPacName)
+            Using conn As New SqlClient.SqlConnection(dbItem.MasterConnectionString)
+                Dim server As New Server(New Microsoft.SqlServer.Management.Common.ServerConnection(conn))
+                If Not server.Databases.Contains(oldDBName) Then Continue For
+                If server.Databases.Contains(dbItem.dbName) Then
+                    doSetCurrentVersion_undoRenameNewDatabase(dbItem.MasterConnectionString, getNewDatabaseName(normalizedProjectName, newVersion, dbItem.DacPacName), dbItem.dbName)
+                End If
+            End Using
+            doSetCurrentVersion_undoRenameCurrentDatabase(dbItem.MasterConnectionString, dbItem.dbName, oldDBName)
+        Next
     End Sub
 
 
@@ -513,6 +533,15 @@ Partial Class AutoUpdaterService
                             ' duplicates keep their values.
                             Exit For
                         End If
+                    End If
+                Next
+                ' The data models that the switch renamed take back their own databases.
+                For Each conStrObj As ConnectionStringSettings In conString.ConnectionStrings
+                    Dim dbItem As ObriviaDataModel = Cfg.DataModels.FirstOrDefault(Function(m) m.Name.ToLower().Equals(conStrObj.Name.ToLower()) AndAlso m.UpdateDataModel AndAlso m.BackupDataModel)
+                    If dbItem IsNot Nothing Then
+                        Dim sqlcStr As New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                        sqlcStr.InitialCatalog = dbItem.dbName
+                        conStrObj.ConnectionString = sqlcStr.ConnectionString
                     End If
                 Next
                 If Not conString.SectionInformation.IsProtected Then

@@ -216,8 +216,28 @@ Partial Public Class AutoUpdaterService
         Throw New ServiceModel.FaultException("AutoUpdaterService.InstallApplication:not available yet")
     End Sub
 
-    Public Sub setCurrentVersion(projectName As String, siteName As String, currentPhysicalPath As String, currentVirtualPath As String, packageName As String, packageRepoUrl As String, currentVersion As String, newVersion As String, forceUpdate As Boolean) Implements IAutoUpdaterService.setCurrentVersion
-        Throw New ServiceModel.FaultException("AutoUpdaterService.setCurrentVersion:not available yet")
+    Public Sub setCurrentVersion(ByVal projectName As String, ByVal siteName As String, ByVal currentPhysicalPath As String, ByVal currentVirtualPath As String, ByVal packageName As String, ByVal packageRepoUrl As String, ByVal currentVersion As String, ByVal newVersion As String, ByVal forceUpdate As Boolean) Implements IAutoUpdaterService.setCurrentVersion
+        Try
+            Log(String.Format("WelveTia.setCurrentVersion.Enter:projectName={0};siteName={1};currentPhysicalPath={2};currentVirtualPath={3};packageName={4};currentVersion={5};newVersion={6};forceUpdate={7}", projectName, siteName, currentPhysicalPath, currentVirtualPath, packageName, currentVersion, newVersion, forceUpdate), EventLogEntryType.Information)
+            startOperation(AutoUpdateOperation.eOperationUpdateApplication, forceUpdate,
+                           Sub()
+                               Cfg.Status = AutoUpdaterStatus.eStatusUpdateIIS
+                               Dim srvMgr As ServerManager = getServerManager(siteName)
+                               Dim site As Site = getSite(srvMgr, siteName)
+                               Dim newVirtualPath As String = getOldVirtualPath(NormalizeString(projectName), newVersion)
+                               Dim newApp As Microsoft.Web.Administration.Application = site.Applications(newVirtualPath)
+                               If newApp Is Nothing Then Throw New Exception("Version " & newVersion & " is not installed at " & newVirtualPath)
+                               Dim confConnectionString As String = getConfigurationWebConfig(site.Applications(currentVirtualPath)).ConnectionStrings.ConnectionStrings("ConfConnectionString").ConnectionString
+                               Dim csb As New SqlClient.SqlConnectionStringBuilder(confConnectionString)
+                               Dim currentDBName As String = csb.InitialCatalog
+                               csb.InitialCatalog = "master"
+                               loadDataModelsConfig(confConnectionString, siteName, currentVirtualPath)
+                               doSetCurrentVersion(projectName, siteName, packageName, currentVersion, currentVirtualPath, currentPhysicalPath, newVersion, newVirtualPath, newApp.VirtualDirectories.First().PhysicalPath, currentDBName, csb.ConnectionString)
+                           End Sub)
+        Catch ex As Exception
+            Log("WelveTia.setCurrentVersion.ERROR:" & ex.ToString(), EventLogEntryType.Error)
+            Throw New FaultException("AutoUpdaterService.setCurrentVersion" + ":" + ex.Message)
+        End Try
     End Sub
 
 End Class

@@ -180,7 +180,7 @@ Partial Public Class AutoUpdaterService
             Dim myProcessInfo As ProcessStartInfo = New ProcessStartInfo()
             myProcessInfo.FileName = "handle.exe"
             ' -accepteula stops the licence prompt from blocking a run that has no window.
-            myProcessInfo.Arguments = "-accepteula " & filePath
+            myProcessInfo.Arguments = "-accepteula " & filePath.TrimEnd("\"c)
             myProcessInfo.UseShellExecute = False
             myProcessInfo.RedirectStandardOutput = True
             myProcessInfo.CreateNoWindow = True

@@ -9,8 +9,9 @@
 '     </site>
 '     <applicationPool name="DefaultAppPool" state="Started" />
 '   </iis>
-' Each New ServerManager is its own snapshot of that file; CommitChanges writes it back, together
-' with the Web.config edits made through GetWebConfiguration.
+' Each New ServerManager is its own snapshot of that file; CommitChanges applies the changes made
+' through it to the file as it is then, as IIS does, and saves the Web.config edits made through
+' GetWebConfiguration.
 Option Strict On
 Imports System.Collections
 Imports System.Collections.Generic
@@ -33,6 +34,7 @@ Namespace Microsoft.Web.Administration
 
         Friend ReadOnly Store As XDocument
         Friend ReadOnly OpenConfigurations As New List(Of Configuration)
+        Private ReadOnly Changes As New List(Of Action(Of XDocument))
 
         Public Shared ReadOnly Property StorePath As String
             Get
@@ -58,9 +60,23 @@ Namespace Microsoft.Web.Administration
             End Get
         End Property
 
+        ''' <summary>Records a change, to be made again on the stored file at CommitChanges.</summary>
+        Friend Sub Record(change As Action(Of XDocument))
+            Changes.Add(change)
+        End Sub
+
+        Friend Shared Function FindApplication(doc As XDocument, siteName As String, path As String) As XElement
+            Return doc.Root.Elements("site").Where(Function(s) CStr(s.Attribute("name")) = siteName).Elements("application").FirstOrDefault(Function(a) String.Equals(CStr(a.Attribute("path")), path, StringComparison.OrdinalIgnoreCase))
+        End Function
+
         Public Sub CommitChanges()
             SyncLock GetType(ServerManager)
-                Store.Save(StorePath)
+                Dim stored = XDocument.Load(StorePath)
+                For Each change In Changes
+                    change(stored)
+                Next
+                stored.Save(StorePath)
+                Changes.Clear()
             End SyncLock
             For Each c In OpenConfigurations
                 c.Save()
@@ -139,10 +155,16 @@ Namespace Microsoft.Web.Administration
             Dim e As New XElement("application", New XAttribute("path", path), New XAttribute("applicationPool", "DefaultAppPool"),
                                   New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", physicalPath)))
             Site.Element.Add(e)
+            Dim siteName = Site.Name
+            Dim added As New XElement(e)
+            Manager.Record(Sub(d) d.Root.Elements("site").First(Function(x) CStr(x.Attribute("name")) = siteName).Add(New XElement(added)))
             Return New Application(Manager, e)
         End Function
 
         Public Sub Remove(app As Application)
+            Dim siteName = Site.Name
+            Dim path = app.Path
+            Manager.Record(Sub(d) ServerManager.FindApplication(d, siteName, path)?.Remove())
             Site.Element.Elements("application").First(Function(e) e Is app.Element).Remove()
         End Sub
 
@@ -169,7 +191,7 @@ Namespace Microsoft.Web.Administration
                 Return CStr(Element.Attribute("path"))
             End Get
             Set(value As String)
-                Element.SetAttributeValue("path", value)
+                SetAttribute("path", value)
             End Set
         End Property
 
@@ -178,13 +200,20 @@ Namespace Microsoft.Web.Administration
                 Return CStr(Element.Attribute("applicationPool"))
             End Get
             Set(value As String)
-                Element.SetAttributeValue("applicationPool", value)
+                SetAttribute("applicationPool", value)
             End Set
         End Property
 
+        Private Sub SetAttribute(name As String, value As String)
+            Dim siteName = CStr(Element.Parent.Attribute("name"))
+            Dim path = Me.Path
+            Manager.Record(Sub(d) ServerManager.FindApplication(d, siteName, path)?.SetAttributeValue(name, value))
+            Element.SetAttributeValue(name, value)
+        End Sub
+
         Public ReadOnly Property VirtualDirectories As IEnumerable(Of VirtualDirectory)
             Get
-                Return Element.Elements("virtualDirectory").Select(Function(e) New VirtualDirectory(e)).ToList()
+                Return Element.Elements("virtualDirectory").Select(Function(e) New VirtualDirectory(Manager, e)).ToList()
             End Get
         End Property
 
@@ -197,9 +226,11 @@ Namespace Microsoft.Web.Administration
     End Class
 
     Public Class VirtualDirectory
+        Private ReadOnly Manager As ServerManager
         Private ReadOnly Element As XElement
 
-        Friend Sub New(element As XElement)
+        Friend Sub New(manager As ServerManager, element As XElement)
+            Me.Manager = manager
             Me.Element = element
         End Sub
 
@@ -208,6 +239,10 @@ Namespace Microsoft.Web.Administration
                 Return CStr(Element.Attribute("physicalPath"))
             End Get
             Set(value As String)
+                Dim siteName = CStr(Element.Parent.Parent.Attribute("name"))
+                Dim appPath = CStr(Element.Parent.Attribute("path"))
+                Dim path = CStr(Element.Attribute("path"))
+                Manager.Record(Sub(d) ServerManager.FindApplication(d, siteName, appPath)?.Elements("virtualDirectory").FirstOrDefault(Function(v) CStr(v.Attribute("path")) = path)?.SetAttributeValue("physicalPath", value))
                 Element.SetAttributeValue("physicalPath", value)
             End Set
         End Property
@@ -224,16 +259,24 @@ Namespace Microsoft.Web.Administration
         Default Public ReadOnly Property Item(name As String) As ApplicationPool
             Get
                 Dim e = Manager.Store.Root.Elements("applicationPool").FirstOrDefault(Function(p) String.Equals(CStr(p.Attribute("name")), name, StringComparison.OrdinalIgnoreCase))
-                Return If(e Is Nothing, Nothing, New ApplicationPool(e))
+                Return If(e Is Nothing, Nothing, New ApplicationPool(Manager, e))
             End Get
         End Property
     End Class
 
     Public Class ApplicationPool
+        Private ReadOnly Manager As ServerManager
         Private ReadOnly Element As XElement
 
-        Friend Sub New(element As XElement)
+        Friend Sub New(manager As ServerManager, element As XElement)
+            Me.Manager = manager
             Me.Element = element
+        End Sub
+
+        Private Sub SetState(state As String)
+            Dim name = CStr(Element.Attribute("name"))
+            Manager.Record(Sub(d) d.Root.Elements("applicationPool").FirstOrDefault(Function(p) CStr(p.Attribute("name")) = name)?.SetAttributeValue("state", state))
+            Element.SetAttributeValue("state", state)
         End Sub
 
         Public ReadOnly Property State As ObjectState
@@ -243,12 +286,12 @@ Namespace Microsoft.Web.Administration
         End Property
 
         Public Function Start() As ObjectState
-            Element.SetAttributeValue("state", "Started")
+            SetState("Started")
             Return State
         End Function
 
         Public Function [Stop]() As ObjectState
-            Element.SetAttributeValue("state", "Stopped")
+            SetState("Stopped")
             Return State
         End Function
     End Class

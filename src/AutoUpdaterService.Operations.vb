@@ -212,8 +212,104 @@ Partial Public Class AutoUpdaterService
         Log("WelveTia.UpdateNewVersion.Exit:" & newVirtualPath, EventLogEntryType.Information)
     End Sub
 
-    Public Sub InstallApplication(projectNamee As String, siteName As String, physicalPath As String, virtualPath As String, packageName As String, packageRepoUrl As String, version As String, databaseName As String, additionalData As String, forceInstall As Boolean, Optional prereleaseVersions As Boolean = False) Implements IAutoUpdaterService.InstallApplication
-        Throw New ServiceModel.FaultException("AutoUpdaterService.InstallApplication:not available yet")
+    Public Sub InstallApplication(ByVal projectNamee As String, ByVal siteName As String, ByVal physicalPath As String, ByVal virtualPath As String, ByVal packageName As String, ByVal packageRepoUrl As String, ByVal version As String, ByVal databaseName As String, ByVal additionalData As String, ByVal forceInstall As Boolean, Optional ByVal prereleaseVersions As Boolean = False) Implements IAutoUpdaterService.InstallApplication
+        Try
+            Log(String.Format("WelveTia.InstallApplication.Enter:projectName={0};siteName={1};physicalPath={2};virtualPath={3};packageName={4};packageRepoUrl={5};version={6};databaseName={7};forceInstall={8}", projectNamee, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, forceInstall), EventLogEntryType.Information)
+            startOperation(AutoUpdateOperation.eOperationInstallApplication, forceInstall,
+                           Sub() doInstallApplication(projectNamee, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, additionalData, prereleaseVersions))
+        Catch ex As Exception
+            Log("WelveTia.InstallApplication.ERROR:" & ex.ToString(), EventLogEntryType.Error)
+            Throw New FaultException("AutoUpdaterService.InstallApplication" + ":" + ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Installs version as the application at virtualPath: its files at physicalPath, the
+    ''' configuration database databaseName deployed from content\sql\<packageName>.dacpac, and each
+    ''' data model that additionalData gives a connection string for deployed from its own dacpac.
+    ''' additionalData is a JSON array of {"ConnStringId": "connection string"} objects; an entry
+    ''' ConfConnectionString, when given, names the configuration database's server instead of the
+    ''' package's Web.config. An install that fails midway removes what it made.
+    ''' </summary>
+    Private Sub doInstallApplication(projectName As String, siteName As String, physicalPath As String, virtualPath As String, packageName As String, packageRepoUrl As String, version As String, databaseName As String, additionalData As String, prereleaseVersions As Boolean)
+        Dim srvMgr As ServerManager = getServerManager(siteName)
+        If getSite(srvMgr, siteName).Applications(virtualPath) IsNot Nothing Then
+            If Not Cfg.UpdateForceUpdate Then
+                waitForResponse("An application is already installed at " & virtualPath & ". Call again with forceInstall to replace it.")
+                Return
+            End If
+            Cfg.StatusText = "Removing the application at " & virtualPath
+            doDeleteVersion(projectName, siteName, physicalPath, virtualPath, packageName, version, version, True)
+        End If
+
+        Dim packagesPath As String = downloadPackage(packageName, packageRepoUrl, version, prereleaseVersions)
+        Dim jCnnstrings As Newtonsoft.Json.Linq.JArray = If(String.IsNullOrEmpty(additionalData), New Newtonsoft.Json.Linq.JArray(), Newtonsoft.Json.Linq.JArray.Parse(additionalData))
+        Dim createdDatabases As New List(Of ObriviaDataModel)
+        Dim app As Microsoft.Web.Administration.Application = Nothing
+        Try
+            Cfg.Status = AutoUpdaterStatus.eStatusUpdateIIS
+            Cfg.StatusText = "Installing version " & version & " at " & virtualPath
+            Cfg.Progress = 30
+            copySiteFiles(packagesPath, packageName, version, physicalPath)
+            srvMgr = getServerManager(siteName)
+            app = getSite(srvMgr, siteName).Applications.Add(virtualPath, physicalPath)
+            srvMgr.CommitChanges()
+
+            Cfg.Status = AutoUpdaterStatus.eStatusUpdateDatabase
+            Cfg.Progress = 40
+            Dim jConf As Newtonsoft.Json.Linq.JToken = jCnnstrings.FirstOrDefault(Function(t) CType(t.First, Newtonsoft.Json.Linq.JProperty).Name = "ConfConnectionString")
+            Dim confSettings As ConnectionStringSettings = getConfigurationWebConfig(app).ConnectionStrings.ConnectionStrings("ConfConnectionString")
+            If jConf Is Nothing AndAlso confSettings Is Nothing Then Throw New Exception("Neither additionalData nor the package's Web.config gives ConfConnectionString")
+            Dim confBuilder As New SqlClient.SqlConnectionStringBuilder(If(jConf Is Nothing, confSettings.ConnectionString, jConf.First.First.ToString()))
+            confBuilder.InitialCatalog = databaseName
+            Dim configuration As New ObriviaDataModel With {.Name = "ConfConnectionString", .ConnectionString = confBuilder.ConnectionString, .DacPacName = packageName, .BackupDataModel = False}
+            Dim databases As New List(Of ObriviaDataModel) From {configuration}
+            deployNewDatabase(configuration, version, packageName, packagesPath, createdDatabases)
+
+            loadDataModelsConfig(configuration.ConnectionString, jCnnstrings)
+            For Each model As ObriviaDataModel In Cfg.DataModels.Where(Function(m) m.ConnectionString IsNot Nothing)
+                Cfg.Progress += 5
+                Dim target As New ObriviaDataModel With {.Name = model.Name, .ConnectionString = model.ConnectionString, .DacPacName = model.DacPacName, .IncludeCompositeObjects = model.IncludeCompositeObjects, .BackupDataModel = False}
+                deployNewDatabase(target, version, packageName, packagesPath, createdDatabases)
+                databases.Add(target)
+            Next
+
+            Cfg.Status = AutoUpdaterStatus.eStatusUpdateIIS
+            Cfg.Progress = 90
+            Dim webconf As System.Configuration.Configuration = getConfigurationWebConfig(app)
+            For Each model As ObriviaDataModel In databases
+                webconf.ConnectionStrings.ConnectionStrings.Remove(model.Name)
+                webconf.ConnectionStrings.ConnectionStrings.Add(New ConnectionStringSettings(model.Name, model.ConnectionString, "System.Data.SqlClient"))
+            Next
+            webconf.Save()
+        Catch ex As Exception
+            Cfg.StatusText = "Removing the failed installation"
+            For Each model As ObriviaDataModel In createdDatabases
+                doDeleteDatabase(model.MasterConnectionString, model.dbName)
+            Next
+            If app IsNot Nothing Then
+                srvMgr = getServerManager(siteName)
+                getSite(srvMgr, siteName).Applications.Remove(getSite(srvMgr, siteName).Applications(virtualPath))
+                srvMgr.CommitChanges()
+            End If
+            deleteDirectoryAbsolute(physicalPath)
+            Throw
+        End Try
+
+        finishOperation()
+        Log("WelveTia.InstallApplication.Exit:" & virtualPath, EventLogEntryType.Information)
+    End Sub
+
+    ''' <summary>
+    ''' Deploys the model's dacpac into its database, and adds the database to created when the
+    ''' deployment created it.
+    ''' </summary>
+    Private Sub deployNewDatabase(model As ObriviaDataModel, version As String, packageName As String, packagesPath As String, created As List(Of ObriviaDataModel))
+        Using conn As New SqlClient.SqlConnection(model.MasterConnectionString)
+            Dim server As New Microsoft.SqlServer.Management.Smo.Server(New Microsoft.SqlServer.Management.Common.ServerConnection(conn))
+            If Not server.Databases.Contains(model.dbName) Then created.Add(model)
+        End Using
+        doUpdateNewVersion_UpdateDatamodel(model, version, packageName, packagesPath, "")
     End Sub
 
     Public Sub setCurrentVersion(ByVal projectName As String, ByVal siteName As String, ByVal currentPhysicalPath As String, ByVal currentVirtualPath As String, ByVal packageName As String, ByVal packageRepoUrl As String, ByVal currentVersion As String, ByVal newVersion As String, ByVal forceUpdate As Boolean) Implements IAutoUpdaterService.setCurrentVersion

@@ -296,7 +296,7 @@ Partial Public Class AutoUpdaterService
                     Dim dataModel As New ObriviaDataModel
                     dataModel.Name = row("ConnStringId").ToString
                     'ConnectionString
-                    Dim result As IEnumerable(Of JToken) = jCnnstrings.Where(Function(t) t.First.Path = row("ConnStringId").ToString)
+                    Dim result As IEnumerable(Of JToken) = jCnnstrings.Where(Function(t) CType(t.First, JProperty).Name = row("ConnStringId").ToString)
                     If result.Count > 0 Then
                         ' Unlike the IIS overload, the JSON connection string is used as given.
                         dataModel.ConnectionString = CType(result(0).First.First, Newtonsoft.Json.Linq.JValue).Value.ToString

@@ -76,7 +76,8 @@ Public Class ServiceFixture
             site.Add(New XElement("application", New XAttribute("path", app(0)), New XAttribute("applicationPool", "ShopPool"),
                                   New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", folder))))
         Next
-        Dim iis As New XElement("iis", site, New XElement("applicationPool", New XAttribute("name", "ShopPool"), New XAttribute("state", "Started")))
+        Dim iis As New XElement("iis", site, New XElement("applicationPool", New XAttribute("name", "ShopPool"), New XAttribute("state", "Started")),
+                                New XElement("applicationPool", New XAttribute("name", "DefaultAppPool"), New XAttribute("state", "Started")))
         iis.Save(IisStore)
     End Sub
 

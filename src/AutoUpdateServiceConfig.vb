@@ -36,6 +36,11 @@ Public Class AutoUpdateServiceConfig
     Public UpdateBackupProgress As Integer
 
     ''' <summary>
+    ''' The arguments of the operation that a restart of the service resumes.
+    ''' </summary>
+    Public RestartArguments As String()
+
+    ''' <summary>
     ''' Loaded again from the configuration database by each operation, so it is not saved.
     ''' </summary>
     <JsonIgnore()>

@@ -43,7 +43,14 @@ Partial Public Class AutoUpdaterService
     ''' Called by OnStart when the last run ended in a restart.
     ''' </summary>
     Public Sub Restart()
-        Log("WelveTia.Restart", EventLogEntryType.Information)
+        Log("WelveTia.Restart:" & Cfg.Operation.ToString(), EventLogEntryType.Information)
+        Dim a As String() = Cfg.RestartArguments
+        Select Case Cfg.Operation
+            Case AutoUpdateOperation.eOperationUpdateApplication
+                UpdateNewVersion(a(0), a(1), a(2), a(3), a(4), a(5), a(6), a(7), Cfg.UpdateForceUpdate, CBool(a(8)))
+            Case AutoUpdateOperation.eOperationInstallApplication
+                InstallApplication(a(0), a(1), a(2), a(3), a(4), a(5), a(6), a(7), a(8), Cfg.UpdateForceUpdate, CBool(a(9)))
+        End Select
     End Sub
 
     ''' <summary>

@@ -33,6 +33,8 @@ Partial Public Class AutoUpdaterService
                 Try
                     work()
                 Catch ex As Exception
+                    ' The service stopping itself to update ends the worker here.
+                    If TypeOf ex Is ThreadAbortException Then Return
                     If TypeOf ex Is AggregateException AndAlso ex.InnerException IsNot Nothing Then ex = ex.InnerException
                     Log("WelveTia." & operation.ToString() & ".ERROR:" & ex.ToString(), EventLogEntryType.Error)
                     Cfg.ErrorMessage = ex.Message
@@ -92,12 +94,47 @@ Partial Public Class AutoUpdaterService
             findPackageByIdResource.CopyNupkgToStreamAsync(packageName, wanted, nupkg, cache, NullLogger.Instance, CancellationToken.None).Wait()
         End Using
         Using reader As New PackageArchiveReader(nupkgPath)
-            For Each f As String In reader.GetFiles().Where(Function(x) x.StartsWith("content/"))
+            For Each f As String In reader.GetFiles().Where(Function(x) x.StartsWith("content/") OrElse x.StartsWith("lib/"))
                 reader.ExtractFile(f, Path.Combine(packagePath, f), NullLogger.Instance)
             Next
         End Using
         Cfg.Progress = 20
         Return packagesPath
+    End Function
+
+    ''' <summary>
+    ''' When the repository holds a version of the service's own package (ServicePackageName) newer
+    ''' than the running one, puts its lib\net472 files into the service's folder, the running ones
+    ''' moved aside as *.old, records the operation's arguments for Restart and stops the service:
+    ''' True. Otherwise False, and the operation goes on.
+    ''' </summary>
+    Private Function updateService(packageRepoUrl As String, prereleaseVersions As Boolean, ParamArray arguments As String()) As Boolean
+        Cfg.Status = AutoUpdaterStatus.eStatusUpdatingService
+        Cfg.StatusText = "Checking for a new version of the service"
+        Dim info As AutoUpdaterCheckInfo
+        Try
+            info = checkVersion(My.Settings.ServicePackageName, packageRepoUrl, "", prereleaseVersions)
+        Catch ex As FaultException
+            Return False
+        End Try
+        If NuGetVersion.Parse(info.LastVersion).Version <= Reflection.Assembly.GetExecutingAssembly().GetName().Version Then Return False
+
+        Dim packagesPath As String = downloadPackage(My.Settings.ServicePackageName, packageRepoUrl, info.LastVersion, prereleaseVersions)
+        Cfg.Status = AutoUpdaterStatus.eStatusUpdatingService
+        Cfg.StatusText = "Updating the service to " & info.LastVersion
+        For Each fi As FileInfo In New DirectoryInfo(Path.Combine(packagesPath, My.Settings.ServicePackageName & "." & info.LastVersion, "lib", "net472")).GetFiles()
+            Dim target As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fi.Name)
+            If File.Exists(target) Then
+                If File.Exists(target & ".old") Then File.Delete(target & ".old")
+                File.Move(target, target & ".old")
+            End If
+            fi.CopyTo(target)
+        Next
+        Cfg.RestartArguments = arguments
+        Cfg.State = AutoUpdaterState.eStateServiceRestarted
+        Log("WelveTia.updateService:" & info.LastVersion, EventLogEntryType.Information)
+        RaiseEvent StopService()
+        Return True
     End Function
 
     ''' <summary>
@@ -155,6 +192,7 @@ Partial Public Class AutoUpdaterService
     ''' IIS application at the side-by-side path in the current application's pool.
     ''' </summary>
     Private Sub doUpdateNewVersion(projectName As String, siteName As String, currentPhysicalPath As String, currentVirtualPath As String, packageName As String, packageRepoUrl As String, currentVersion As String, newVersion As String, prereleaseVersions As Boolean)
+        If updateService(packageRepoUrl, prereleaseVersions, projectName, siteName, currentPhysicalPath, currentVirtualPath, packageName, packageRepoUrl, currentVersion, newVersion, prereleaseVersions.ToString()) Then Return
         Dim normalizedProjectName As String = NormalizeString(projectName)
         Dim newVirtualPath As String = getOldVirtualPath(normalizedProjectName, newVersion)
         Dim newPhysicalPath As String = getOldPhysicalPath(New DirectoryInfo(currentPhysicalPath), normalizedProjectName, newVersion)
@@ -232,6 +270,7 @@ Partial Public Class AutoUpdaterService
     ''' package's Web.config. An install that fails midway removes what it made.
     ''' </summary>
     Private Sub doInstallApplication(projectName As String, siteName As String, physicalPath As String, virtualPath As String, packageName As String, packageRepoUrl As String, version As String, databaseName As String, additionalData As String, prereleaseVersions As Boolean)
+        If updateService(packageRepoUrl, prereleaseVersions, projectName, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, additionalData, prereleaseVersions.ToString()) Then Return
         Dim srvMgr As ServerManager = getServerManager(siteName)
         If getSite(srvMgr, siteName).Applications(virtualPath) IsNot Nothing Then
             If Not Cfg.UpdateForceUpdate Then

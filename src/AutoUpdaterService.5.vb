@@ -25,18 +25,10 @@ Partial Public Class AutoUpdaterService
     End Sub
 
     ''' <summary>
-    ''' Written as ObriviaWindowsService.Log writes. Every failure is swallowed so that logging can
-    ''' never abort the caller.
+    ''' Written to the service's log, as ObriviaWindowsService writes.
     ''' </summary>
     Private Shared Sub Log(ByVal str As String, ByVal type As EventLogEntryType)
-        Try
-            Using EventLog1 As New EventLog("Application")
-                EventLog1.Source = My.Settings.ServicePackageName
-                EventLog1.WriteEntry(str, type)
-            End Using
-        Catch ex As Exception
-
-        End Try
+        ObriviaWindowsService.Log(str, type)
     End Sub
 
     ''' <summary>

@@ -40,7 +40,7 @@ Public Class ObriviaWindowsService
     ''' <summary>
     ''' Every failure is swallowed so that logging can never abort the caller.
     ''' </summary>
-    Private Shared Sub Log(ByVal str As String, ByVal type As EventLogEntryType)
+    Friend Shared Sub Log(ByVal str As String, ByVal type As EventLogEntryType)
         Try
             Using EventLog1 As New EventLog("Application")
                 EventLog1.Source = My.Settings.ServicePackageName

@@ -147,6 +147,21 @@ Public Class ServiceFixture
         Return Sql("SELECT COLUMN_NAME FROM [" & database & "].INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = @p0", table).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
 
+    ''' <summary>
+    ''' Shop 1.2.0 at /Shop with its data model Sales (Active, UpdateDataModel, BackupDataModel), and
+    ''' a feed holding Shop 1.4.0 whose Sales.dacpac adds the column Total.
+    ''' </summary>
+    Public Sub WriteShopWithSales()
+        DropDatabases()
+        WriteSite({"/Shop", "Shop", "Shop", "Sales=Sales"})
+        CreateConfigurationDatabase("Shop", {"Sales", True, True, True, "Sales"})
+        Sql("CREATE DATABASE Sales")
+        Sql("CREATE TABLE Sales.dbo.Orders (Id INT NOT NULL)")
+        AddPackage("Shop", "1.4.0", "1.4.0 notes", New Dictionary(Of String, Object) From {
+            {"content/index.html", "Shop 1.4.0"},
+            {"content/sql/Sales.dacpac", Dacpac("Orders", {New String() {"Id", "int"}, New String() {"Total", "nvarchar"}})}})
+    End Sub
+
     Public Sub DropDatabases()
         For Each name In Databases().Where(Function(n) n <> "master")
             Sql("DROP DATABASE [" & name & "]")

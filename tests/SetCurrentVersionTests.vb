@@ -12,14 +12,7 @@ Public Class SetCurrentVersionTests
 
     Public Sub New(fx As ServiceFixture)
         Me.Fx = fx
-        fx.DropDatabases()
-        fx.WriteSite({"/Shop", "Shop", "Shop", "Sales=Sales"})
-        fx.CreateConfigurationDatabase("Shop", {"Sales", True, True, True, "Sales"})
-        fx.Sql("CREATE DATABASE Sales")
-        fx.Sql("CREATE TABLE Sales.dbo.Orders (Id INT NOT NULL)")
-        fx.AddPackage("Shop", "1.4.0", "", New Dictionary(Of String, Object) From {
-            {"content/index.html", "Shop 1.4.0"},
-            {"content/sql/Sales.dacpac", ServiceFixture.Dacpac("Orders", {New String() {"Id", "int"}, New String() {"Total", "nvarchar"}})}})
+        fx.WriteShopWithSales()
         fx.Client.UpdateNewVersion("Shop", "Default Web Site", fx.SiteFolder("Shop"), "/Shop", "Shop", fx.Feed, "1.2.0", "1.4.0", False, False)
         Assert.Equal(AutoUpdaterState.eStateFinishedOk, fx.WaitForOperation().State)
     End Sub

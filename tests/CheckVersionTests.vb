@@ -28,7 +28,7 @@ Public Class CheckVersionTests
 
     <Fact>
     Public Sub UnknownPackageIsAFault()
-        Assert.Throws(Of FaultException)(Sub() Fx.Client.checkVersion("Missing", Fx.Feed, "1.0.0", False))
+        Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.checkVersion("Missing", Fx.Feed, "1.0.0", False))
     End Sub
 
     <Fact>

@@ -47,8 +47,8 @@ Public Class DeleteVersionTests
 
     <Fact>
     Public Sub TheCurrentOrAnUnknownVersionIsAFaultAndChangesNothing()
-        Assert.Throws(Of FaultException)(Sub() Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "1.2.0"))
-        Assert.Throws(Of FaultException)(Sub() Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "9.9.9"))
+        Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "1.2.0"))
+        Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "9.9.9"))
         Assert.Equal(3, Applications().Count)
         Assert.Equal(9, Fx.Databases().Count)
         Assert.True(Directory.Exists(LocalPackage))

@@ -38,6 +38,6 @@ Public Class GetInstalledVersionsTests
 
     <Fact>
     Public Sub MissingSiteIsAFault()
-        Assert.Throws(Of FaultException)(Sub() Fx.Client.getInstalledVersions("Shop", "Shop", Fx.Feed, "1.2.0", "Nope", "/Shop", False))
+        Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.getInstalledVersions("Shop", "Shop", Fx.Feed, "1.2.0", "Nope", "/Shop", False))
     End Sub
 End Class

@@ -10,6 +10,8 @@ Imports Xunit
 Public Class InstallApplicationTests
     Private ReadOnly Fx As ServiceFixture
     Private ReadOnly Folder As String
+    ''' <summary>The packages' Web.config, naming the configuration database's server.</summary>
+    Private ReadOnly WebConfig As String
 
     Public Sub New(fx As ServiceFixture)
         Me.Fx = fx
@@ -20,17 +22,17 @@ Public Class InstallApplicationTests
             New String() {"ConnStringId", "nvarchar"}, New String() {"Active", "bit"}, New String() {"UpdateDataModel", "bit"},
             New String() {"BackupDataModel", "bit"}, New String() {"IncludeCompositeObjects", "bit"}, New String() {"DacPacName", "nvarchar"}},
             "INSERT INTO DbConnectionStrings VALUES ('Sales', 1, 1, 1, 1, 'Sales')")
-        Dim webConfig = "<configuration><connectionStrings><add name=""ConfConnectionString"" connectionString=""" & fx.ConnectionString("Template") & """ /></connectionStrings></configuration>"
+        WebConfig = "<configuration><connectionStrings><add name=""ConfConnectionString"" connectionString=""" & fx.ConnectionString("Template") & """ /></connectionStrings></configuration>"
         For Each v In {"1.2.0", "1.4.0"}
             fx.AddPackage("Shop", v, "", New Dictionary(Of String, Object) From {
-                {"content/index.html", "Shop " & v}, {"content/Web.config", webConfig}, {"content/sql/Shop.dacpac", configuration},
+                {"content/index.html", "Shop " & v}, {"content/Web.config", WebConfig}, {"content/sql/Shop.dacpac", configuration},
                 {"content/sql/Sales.dacpac", ServiceFixture.Dacpac("Orders", {New String() {"Id", "int"}})}})
         Next
     End Sub
 
-    Private Function Install(packageName As String, forceInstall As Boolean) As AutoUpdaterUpdateInfo
+    Private Function Install(packageName As String, forceInstall As Boolean, Optional version As String = "1.2.0") As AutoUpdaterUpdateInfo
         Dim additionalData = "[{""Sales"": """ & Fx.ConnectionString("Sales") & """}]"
-        Fx.Client.InstallApplication("Shop", "Default Web Site", Folder, "/Shop", packageName, Fx.Feed, "1.2.0", "Shop", additionalData, forceInstall, False)
+        Fx.Client.InstallApplication("Shop", "Default Web Site", Folder, "/Shop", packageName, Fx.Feed, version, "Shop", additionalData, forceInstall, False)
         Return Fx.WaitForOperation()
     End Function
 
@@ -60,6 +62,20 @@ Public Class InstallApplicationTests
         Assert.Equal("changed", File.ReadAllText(Path.Combine(Folder, "index.html")))
         Assert.Equal(AutoUpdaterState.eStateFinishedOk, Install("Shop", True).State)
         Assert.Equal("Shop 1.2.0", File.ReadAllText(Path.Combine(Folder, "index.html")))
+    End Sub
+
+    <Fact>
+    Public Sub AnInstallThatFailsMidwayRemovesWhatItMade()
+        Fx.AddPackage("Shop", "1.3.0", "", New Dictionary(Of String, Object) From {
+            {"content/index.html", "Shop 1.3.0"}, {"content/sql/Shop.dacpac", ServiceFixture.Dacpac("DbConnectionStrings", {
+                New String() {"ConnStringId", "nvarchar"}, New String() {"Active", "bit"}, New String() {"DacPacName", "nvarchar"}},
+                "INSERT INTO DbConnectionStrings VALUES ('Sales', 1, 'Sales')")},
+            {"content/Web.config", WebConfig}})
+        Dim info = Install("Shop", False, "1.3.0")
+        Assert.Equal(AutoUpdaterState.eStateFinishedError, info.State)
+        Assert.Empty(XDocument.Load(Fx.IisStore).Descendants("application"))
+        Assert.False(Directory.Exists(Folder))
+        Assert.Equal({"master"}, Fx.Databases())
     End Sub
 
     <Fact>

@@ -9,8 +9,9 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Hosts the program's AutoUpdaterService in a ServiceHost on loopback, as OnStart does, and
-''' gives a WCF client for it, a scratch folder, an IIS store and a local package feed.
+''' Starts the program's ObriviaWindowsService, whose OnStart hosts AutoUpdaterService at the
+''' address of the tests' App.config, with the SQL Server stand-in, and gives a WCF client for it,
+''' a scratch folder, an IIS store and a local package feed.
 ''' </summary>
 Public Class ServiceFixture
     Implements IDisposable
@@ -18,10 +19,10 @@ Public Class ServiceFixture
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "welvetias-tests-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Feed As String = Path.Combine(Root, "feed")
     Public ReadOnly IisStore As String = Path.Combine(Root, "iis.xml")
-    Public ReadOnly Host As ServiceHost
+    Public ReadOnly Service As New ObriviaWindowsService()
     Public ReadOnly Client As IAutoUpdaterService
     Public ReadOnly SqlPort As Integer = 19000 + New Random().Next(1000)
-    Private ReadOnly Address As String = "http://127.0.0.1:" & (18000 + New Random().Next(1000)).ToString() & "/AutoUpdaterService"
+    Public Const Address As String = "http://127.0.0.1:17733/OBRIVIA.WelveTias/AutoUpdaterService"
 
     Public Sub New()
         Directory.CreateDirectory(Feed)
@@ -30,9 +31,7 @@ Public Class ServiceFixture
         Dim t As New Threading.Thread(AddressOf listener.Run)
         t.IsBackground = True
         t.Start()
-        Host = New ServiceHost(New AutoUpdaterService())
-        Host.AddServiceEndpoint(GetType(IAutoUpdaterService), New BasicHttpBinding(), Address)
-        Host.Open()
+        ServiceControl("OnStart", New Object() {New String() {}})
         Client = New ChannelFactory(Of IAutoUpdaterService)(New BasicHttpBinding(), Address).CreateChannel()
     End Sub
 
@@ -181,8 +180,13 @@ Public Class ServiceFixture
         Next
     End Sub
 
+    ''' <summary>Calls OnStart or OnStop, as the service control manager does.</summary>
+    Public Sub ServiceControl(method As String, ParamArray args As Object())
+        GetType(ObriviaWindowsService).GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Service, args)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
-        Host.Close()
+        ServiceControl("OnStop")
         Try
             Directory.Delete(Root, True)
         Catch

@@ -21,25 +21,19 @@ Public Class ServiceUpdateTests
 
     <Fact>
     Public Sub UpdateStopsTheServiceForItsNewVersionAndTheNextStartFinishesIt()
-        Dim stopped = False
-        Dim service = DirectCast(Fx.Host.SingletonInstance, AutoUpdaterService)
-        Dim handler As AutoUpdaterService.StopServiceEventHandler = Sub() stopped = True
-        AddHandler service.StopService, handler
-        Try
-            Fx.Client.UpdateNewVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", Fx.Feed, "1.2.0", "1.4.0", False, False)
-            Assert.Equal(AutoUpdaterState.eStateServiceRestarted, Fx.WaitForOperation().State)
-        Finally
-            RemoveHandler service.StopService, handler
-        End Try
-        Assert.True(stopped)
+        Fx.Client.UpdateNewVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", Fx.Feed, "1.2.0", "1.4.0", False, False)
+        Dim deadline = DateTime.Now.AddSeconds(30)
+        While Fx.Service.serviceHost IsNot Nothing AndAlso DateTime.Now < deadline
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Null(Fx.Service.serviceHost)
+        Assert.Equal(AutoUpdaterState.eStateServiceRestarted, AutoUpdateServiceConfig.Load().State)
         Assert.Equal("9.0.0", File.ReadAllText(Marker))
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_4_0")))
 
-        ' The new start: the feed no longer holds a newer service, so the update runs to its end.
+        ' The next start: the feed no longer holds a newer service, so the update runs to its end.
         File.Delete(Path.Combine(Fx.Feed, "OBRIVIAWelveTias.9.0.0.nupkg"))
-        Dim restarted As New AutoUpdaterService()
-        Assert.Equal(AutoUpdaterState.eStateServiceRestarted, AutoUpdaterService.Cfg.State)
-        restarted.Restart()
+        Fx.ServiceControl("OnStart", New Object() {New String() {}})
         Assert.Equal(AutoUpdaterState.eStateFinishedOk, Fx.WaitForOperation().State)
         Assert.Equal("Shop 1.4.0", File.ReadAllText(Path.Combine(Fx.SiteFolder("Shop_1_4_0"), "index.html")))
         File.Delete(Marker)

@@ -610,41 +610,10 @@ Namespace WelveTias.SqlServer
                     Dim e = sql.IndexOf("*/", i + 2)
                     i = If(e < 0, sql.Length, e + 2)
                 ElseIf c = "["c OrElse c = """"c Then
-                    Dim close = If(c = "["c, "]"c, """"c)
-                    Dim sb As New StringBuilder()
-                    i += 1
-                    While i < sql.Length
-                        If sql(i) = close Then
-                            If i + 1 < sql.Length AndAlso sql(i + 1) = close Then
-                                sb.Append(close)
-                                i += 2
-                                Continue While
-                            End If
-                            Exit While
-                        End If
-                        sb.Append(sql(i))
-                        i += 1
-                    End While
-                    i += 1
-                    Tokens.Add(New KeyValuePair(Of Char, String)("B"c, sb.ToString()))
+                    Tokens.Add(New KeyValuePair(Of Char, String)("B"c, Quoted(sql, i, If(c = "["c, "]"c, """"c))))
                 ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso i + 1 < sql.Length AndAlso sql(i + 1) = "'"c) Then
                     If c <> "'"c Then i += 1
-                    Dim sb As New StringBuilder()
-                    i += 1
-                    While i < sql.Length
-                        If sql(i) = "'"c Then
-                            If i + 1 < sql.Length AndAlso sql(i + 1) = "'"c Then
-                                sb.Append("'"c)
-                                i += 2
-                                Continue While
-                            End If
-                            Exit While
-                        End If
-                        sb.Append(sql(i))
-                        i += 1
-                    End While
-                    i += 1
-                    Tokens.Add(New KeyValuePair(Of Char, String)("S"c, sb.ToString()))
+                    Tokens.Add(New KeyValuePair(Of Char, String)("S"c, Quoted(sql, i, "'"c)))
                 ElseIf Char.IsDigit(c) OrElse (c = "-"c AndAlso i + 1 < sql.Length AndAlso Char.IsDigit(sql(i + 1)) AndAlso Not LastIsValue()) Then
                     Dim start = i
                     i += 1
@@ -672,6 +641,29 @@ Namespace WelveTias.SqlServer
                 End If
             End While
         End Sub
+
+        ''' <summary>
+        ''' The text from the opening character at i to its closing one, where a doubled closing
+        ''' character stands for itself; i moves past the closing character.
+        ''' </summary>
+        Private Shared Function Quoted(sql As String, ByRef i As Integer, close As Char) As String
+            Dim sb As New StringBuilder()
+            i += 1
+            While i < sql.Length
+                If sql(i) = close Then
+                    If i + 1 < sql.Length AndAlso sql(i + 1) = close Then
+                        sb.Append(close)
+                        i += 2
+                        Continue While
+                    End If
+                    Exit While
+                End If
+                sb.Append(sql(i))
+                i += 1
+            End While
+            i += 1
+            Return sb.ToString()
+        End Function
 
         Private Function LastIsValue() As Boolean
             If Tokens.Count = 0 Then Return False

@@ -61,24 +61,7 @@ Partial Public Class AutoUpdaterService
             Catch ex As Exception
                 ' Once the retries are used up, the processes holding handles under the origin are
                 ' listed, logged and ended, and then one more move is tried.
-                s = ""
-
-                Dim ll = getFileHandles(originPath, True)
-                For Each fi In ll
-                    s += "Process " + fi.pid.ToString() + " (" + fi.name + ") locks " + fi.path + vbCrLf
-                Next
-                Log("AutoUpdaterService.deleteDirectoryAbsolute.Error trying to move directory " & originPath & " to " & destPath & ".getFileHandles Info=" & s, EventLogEntryType.Warning)
-
-                For Each fi In ll
-                    Dim p As Process = Process.GetProcessById(fi.pid)
-                    ' "." means the process is on this machine. Any other process is ended by name
-                    ' through WMI, which ends every process with that name there.
-                    If p.MachineName = "." Then
-                        localProcessKill(p)
-                    Else
-                        remoteProcessKill(p.MachineName, "", "", p.ProcessName)
-                    End If
-                Next
+                s = endLockingProcesses(originPath, "AutoUpdaterService.deleteDirectoryAbsolute.Error trying to move directory " & originPath & " to " & destPath)
 
                 Try
                     Thread.Sleep(2000)
@@ -124,22 +107,7 @@ Partial Public Class AutoUpdaterService
                 Loop
 
             Catch ex As Exception
-                s = ""
-
-                Dim ll = getFileHandles(path, True)
-                For Each fi In ll
-                    s += "Process " + fi.pid.ToString() + " (" + fi.name + ") locks " + fi.path + vbCrLf
-                Next
-                Log("AutoUpdaterService.deleteDirectoryAbsolute.Error trying to delete directory " & path & ".getFileHandles Info=" & s, EventLogEntryType.Warning)
-
-                For Each fi In ll
-                    Dim p As Process = Process.GetProcessById(fi.pid)
-                    If p.MachineName = "." Then
-                        localProcessKill(p)
-                    Else
-                        remoteProcessKill(p.MachineName, "", "", p.ProcessName)
-                    End If
-                Next
+                s = endLockingProcesses(path, "AutoUpdaterService.deleteDirectoryAbsolute.Error trying to delete directory " & path)
 
                 Try
                     Thread.Sleep(2000)
@@ -170,6 +138,32 @@ Partial Public Class AutoUpdaterService
             CopyAll(sourceSubDir, target.CreateSubdirectory(sourceSubDir.Name))
         Next
     End Sub
+
+    ''' <summary>
+    ''' Lists the processes that hold handles under path, logs them after message, and ends them.
+    ''' Returns the list as text.
+    ''' </summary>
+    Private Function endLockingProcesses(path As String, message As String) As String
+        Dim s As String = ""
+
+        Dim ll = getFileHandles(path, True)
+        For Each fi In ll
+            s += "Process " + fi.pid.ToString() + " (" + fi.name + ") locks " + fi.path + vbCrLf
+        Next
+        Log(message & ".getFileHandles Info=" & s, EventLogEntryType.Warning)
+
+        For Each fi In ll
+            Dim p As Process = Process.GetProcessById(fi.pid)
+            ' "." means the process is on this machine. Any other process is ended by name
+            ' through WMI, which ends every process with that name there.
+            If p.MachineName = "." Then
+                localProcessKill(p)
+            Else
+                remoteProcessKill(p.MachineName, "", "", p.ProcessName)
+            End If
+        Next
+        Return s
+    End Function
 
     Private Function getFileHandles(filePath As String, IncludeW3wp As Boolean) As List(Of handleInfo)
 

@@ -304,7 +304,8 @@ Namespace Microsoft.Web.Administration
 
         Friend Sub New(filePath As String)
             Me.FilePath = filePath
-            Document = XDocument.Load(filePath)
+            ' A folder without a Web.config reads as an empty configuration, as IIS gives it.
+            Document = If(File.Exists(filePath), XDocument.Load(filePath), New XDocument(New XElement("configuration")))
             Original = Document.ToString()
         End Sub
 

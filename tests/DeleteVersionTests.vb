@@ -34,7 +34,7 @@ Public Class DeleteVersionTests
     <Fact>
     Public Sub DeletesTheVersionItsFolderDatabasesAndPackage()
         Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "1.1.0")
-        Assert.Equal({"/Shop", "/Shop_1_3_0"}, Applications())
+        Assert.Equal({"/", "/Shop", "/Shop_1_3_0"}, Applications())
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_1_0")))
         Assert.False(Directory.Exists(LocalPackage))
         Dim dbs = Fx.Databases()
@@ -49,7 +49,7 @@ Public Class DeleteVersionTests
     Public Sub TheCurrentOrAnUnknownVersionIsAFaultAndChangesNothing()
         Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "1.2.0"))
         Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "9.9.9"))
-        Assert.Equal(3, Applications().Count)
+        Assert.Equal(4, Applications().Count)
         Assert.Equal(9, Fx.Databases().Count)
         Assert.True(Directory.Exists(LocalPackage))
     End Sub
@@ -57,7 +57,8 @@ Public Class DeleteVersionTests
     <Fact>
     Public Sub UninstallRemovesEveryVersionOnTheFirstCallAfterStart()
         Fx.Client.UninstallApplication("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0")
-        Assert.Empty(Applications())
+        Assert.Equal({"/"}, Applications())
+        Assert.False(File.Exists(Path.Combine(Fx.SiteFolder(""), "Web.config")))
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop")))
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_3_0")))
         Assert.Equal({"master", "Sales", "Archive", "Shop_1_1_0_Archive"}.OrderBy(Function(n) n), Fx.Databases().OrderBy(Function(n) n))

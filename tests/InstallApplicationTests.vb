@@ -73,7 +73,7 @@ Public Class InstallApplicationTests
             {"content/Web.config", WebConfig}})
         Dim info = Install("Shop", False, "1.3.0")
         Assert.Equal(AutoUpdaterState.eStateFinishedError, info.State)
-        Assert.Empty(XDocument.Load(Fx.IisStore).Descendants("application"))
+        Assert.Equal({"/"}, XDocument.Load(Fx.IisStore).Descendants("application").Select(Function(a) CStr(a.Attribute("path"))))
         Assert.False(Directory.Exists(Folder))
         Assert.Equal({"master"}, Fx.Databases())
     End Sub
@@ -82,7 +82,7 @@ Public Class InstallApplicationTests
     Public Sub AnUnknownPackageEndsInErrorAndLeavesNothing()
         Dim info = Install("Unknown", False)
         Assert.Equal(AutoUpdaterState.eStateFinishedError, info.State)
-        Assert.Empty(XDocument.Load(Fx.IisStore).Descendants("application"))
+        Assert.Equal({"/"}, XDocument.Load(Fx.IisStore).Descendants("application").Select(Function(a) CStr(a.Attribute("path"))))
         Assert.Equal({"master"}, Fx.Databases())
     End Sub
 End Class

@@ -60,7 +60,11 @@ Public Class ServiceFixture
     ''' model}, each with its folder and Web.config.
     ''' </summary>
     Public Sub WriteSite(ParamArray apps As String()())
-        Dim site As New XElement("site", New XAttribute("name", "Default Web Site"))
+        ' The site's root application, on a folder with no Web.config, as a site has.
+        Directory.CreateDirectory(SiteFolder(""))
+        Dim site As New XElement("site", New XAttribute("name", "Default Web Site"),
+            New XElement("application", New XAttribute("path", "/"), New XAttribute("applicationPool", "DefaultAppPool"),
+                New XElement("virtualDirectory", New XAttribute("path", "/"), New XAttribute("physicalPath", SiteFolder("")))))
         For Each app In apps
             Dim folder = SiteFolder(app(1))
             Directory.CreateDirectory(folder)

@@ -35,7 +35,7 @@ Public Class SetCurrentVersionTests
         Assert.Equal(AutoUpdaterState.eStateFinishedOk, Switch("1.2.0", "1.4.0", False).State)
         Assert.Equal("Shop 1.4.0", File.ReadAllText(Path.Combine(Fx.SiteFolder("Shop"), "index.html")))
         Assert.Equal("Shop", File.ReadAllText(Path.Combine(Fx.SiteFolder("Shop_1_2_0"), "index.html")))
-        Assert.Equal({"/Shop", "/Shop_1_2_0"}, Applications())
+        Assert.Equal({"/", "/Shop", "/Shop_1_2_0"}, Applications())
         ' The copies took the current names; 1.2.0's databases went aside.
         Assert.Equal({"Id", "Total"}, Fx.Columns("Sales", "Orders"))
         Assert.Equal({"Id"}, Fx.Columns("Shop_1_2_0_Sales", "Orders"))
@@ -63,7 +63,7 @@ Public Class SetCurrentVersionTests
         Assert.Equal(AutoUpdaterState.eStateFinishedOk, Switch("1.4.0", "1.2.0", True).State)
         Assert.Equal("Shop", File.ReadAllText(Path.Combine(Fx.SiteFolder("Shop"), "index.html")))
         Assert.Equal({"Id"}, Fx.Columns("Sales", "Orders"))
-        Assert.Equal({"/Shop", "/Shop_1_4_0"}, Applications())
+        Assert.Equal({"/", "/Shop", "/Shop_1_4_0"}, Applications())
     End Sub
 
     <Fact>
@@ -74,7 +74,7 @@ Public Class SetCurrentVersionTests
         Assert.Equal(AutoUpdaterState.eStateFinishedError, info.State)
         Assert.Equal(databases, Fx.Databases().OrderBy(Function(n) n))
         Assert.Equal({"Id"}, Fx.Columns("Sales", "Orders"))
-        Assert.Equal({"/Shop", "/Shop_1_4_0"}, Applications())
+        Assert.Equal({"/", "/Shop", "/Shop_1_4_0"}, Applications())
         Assert.Equal("Shop", File.ReadAllText(Path.Combine(Fx.SiteFolder("Shop"), "index.html")))
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_2_0")))
     End Sub

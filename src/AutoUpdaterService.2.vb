@@ -51,10 +51,9 @@ Partial Public Class AutoUpdaterService
             'Get the list of installed versions on IIS
             Dim ObriviaProjectName As String = NormalizeString(projectName)
 
-            ' A version string with a prerelease suffix cannot be parsed here. The whole call then
-            ' fails with a FaultException.
-            Dim RemoteVersion As New Version(updateInfo.LastVersion)
-            Dim VersionLocal As New Version(currentVersion)
+            ' Parsed as NuGet versions, so that a prerelease suffix such as "2.2.0-rc1" is compared too.
+            Dim RemoteVersion As NuGetVersion = NuGetVersion.Parse(updateInfo.LastVersion)
+            Dim VersionLocal As NuGetVersion = NuGetVersion.Parse(currentVersion)
 
             ' An update entry is offered only when the repository version is strictly newer than
             ' the running one.
@@ -67,7 +66,7 @@ Partial Public Class AutoUpdaterService
                 deletedVersion.ReleaseNotes = updateInfo.ReleaseNotes
             End If
 
-            Dim minVersionInstalled = New Version(currentVersion)
+            Dim minVersionInstalled = NuGetVersion.Parse(currentVersion).Version
 
             Dim SrvMgr = getServerManager(currentSite)
             Dim ObriviaSite As Site = getSite(SrvMgr, currentSite)

@@ -149,7 +149,7 @@ Partial Public Class AutoUpdaterService
     ''' than the current data. The caller confirms by calling again with forceUpdate.
     ''' </summary>
     Private Function checkSetVersionWarnings(projectName As String, siteName As String, currentPhysicalPath As String, currentVirtualPath As String, packageName As String, currentVersion As String, newVersion As String) As Boolean
-        If New Version(newVersion) < New Version(currentVersion) Then
+        If NuGet.Versioning.NuGetVersion.Parse(newVersion) < NuGet.Versioning.NuGetVersion.Parse(currentVersion) Then
             Cfg.StatusText = "Version " & newVersion & " is lower than the current version " & currentVersion & ": its databases are older than the current data. Call again with forceUpdate to switch."
             Cfg.State = AutoUpdaterState.eStateWaitingForResponse
             Return True

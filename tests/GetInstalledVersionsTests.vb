@@ -37,6 +37,14 @@ Public Class GetInstalledVersionsTests
     End Sub
 
     <Fact>
+    Public Sub APrereleaseNewestIsOfferedWhenPrereleasesAreAsked()
+        Dim list = Fx.Client.getInstalledVersions("Shop", "Shop", Fx.Feed, "1.2.0", "Default Web Site", "/Shop", True)
+        Assert.True(list(1).IsUpdate)
+        Assert.Equal("1.5.0-beta", list(1).VersionNumber)
+        Assert.Equal("beta", list(1).ReleaseNotes)
+    End Sub
+
+    <Fact>
     Public Sub MissingSiteIsAFault()
         Assert.ThrowsAny(Of FaultException)(Sub() Fx.Client.getInstalledVersions("Shop", "Shop", Fx.Feed, "1.2.0", "Nope", "/Shop", False))
     End Sub

@@ -66,7 +66,7 @@ Partial Public Class AutoUpdaterService
                 deletedVersion.ReleaseNotes = updateInfo.ReleaseNotes
             End If
 
-            Dim minVersionInstalled = NuGetVersion.Parse(currentVersion).Version
+            Dim minVersionInstalled = VersionLocal.Version
 
             Dim SrvMgr = getServerManager(currentSite)
             Dim ObriviaSite As Site = getSite(SrvMgr, currentSite)

@@ -66,7 +66,7 @@ Partial Public Class AutoUpdaterService
                 deletedVersion.ReleaseNotes = updateInfo.ReleaseNotes
             End If
 
-            Dim minVersionInstalled = VersionLocal.Version
+            Dim minVersionInstalled = VersionLocal
 
             Dim SrvMgr = getServerManager(currentSite)
             Dim ObriviaSite As Site = getSite(SrvMgr, currentSite)
@@ -115,9 +115,9 @@ Partial Public Class AutoUpdaterService
                             End If
                         Next
 
-                        ' System.Version needs at least two numeric parts. Text like "1" or
-                        ' "1.2-rc" throws here, and the entry is logged and left out of the list.
-                        Dim versionOldNumber As Version = New Version(OldVersion.VersionNumber)
+                        ' Parsed as a NuGet version, so that "2.2.0-rc1" is listed too. Text that
+                        ' is no version throws here, and the entry is logged and left out of the list.
+                        Dim versionOldNumber As NuGetVersion = NuGetVersion.Parse(OldVersion.VersionNumber)
 
                         ' Versions below the running one are old. Equal or higher ones are new.
                         If versionOldNumber < minVersionInstalled Then
@@ -275,7 +275,7 @@ Partial Public Class AutoUpdaterService
                         ' Applications under the project name whose suffix is not a valid version
                         ' are left in place.
                         OldVersion = app.Path.Substring(ObriviaProjectName.Length + 2).Replace("_", ".")
-                        Dim versionOldNumber As Version = New Version(OldVersion)
+                        Dim versionOldNumber As NuGetVersion = NuGetVersion.Parse(OldVersion)
                     Catch
                         OldVersion = ""
                     End Try
@@ -345,7 +345,7 @@ Partial Public Class AutoUpdaterService
                             ' application's own path the parse fails, and only a forced delete
                             ' then matches it by taking deletedVersion.
                             OldVersion = app.Path.Substring(ObriviaProjectName.Length + 2).Replace("_", ".")
-                            Dim versionOldNumber As Version = New Version(OldVersion)
+                            Dim versionOldNumber As NuGetVersion = NuGetVersion.Parse(OldVersion)
                         Catch
                             OldVersion = ""
                             If app.Path.ToLower.Equals(currentVirtualPath.ToLower) Then

@@ -63,4 +63,24 @@ Public Class DeleteVersionTests
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_3_0")))
         Assert.Equal({"master", "Sales", "Archive", "Shop_1_1_0_Archive"}.OrderBy(Function(n) n), Fx.Databases().OrderBy(Function(n) n))
     End Sub
+
+    <Fact>
+    Public Sub APrereleaseBesideIsListedAndDeleted()
+        Fx.AddPackage("Shop", "1.5.0-beta", "beta")
+        Fx.WriteSite({"/Shop", "Shop", "Shop", "Sales=Sales", "Archive=Archive"},
+                     {"/Shop_1_5_0-beta", "Shop_1_5_0-beta", "Shop_1_5_0-beta", "Sales=Shop_1_5_0-beta_Sales", "Archive=Archive"})
+        Fx.Sql("CREATE DATABASE [Shop_1_5_0-beta]")
+        Fx.Sql("CREATE DATABASE [Shop_1_5_0-beta_Sales]")
+        Dim list = Fx.Client.getInstalledVersions("Shop", "Shop", Fx.Feed, "1.2.0", "Default Web Site", "/Shop", True)
+        ' The version beside replaces the offer of the same version as an update.
+        Assert.Equal(2, list.Count)
+        Assert.True(list(1).IsNew)
+        Assert.Equal("/Shop_1_5_0-beta", list(1).VirtualPath)
+        Assert.Equal("Shop_1_5_0-beta", list(1).DatabaseName)
+        Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "1.5.0-beta")
+        Assert.Equal({"/", "/Shop"}, Applications())
+        Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_5_0-beta")))
+        Assert.DoesNotContain("Shop_1_5_0-beta", Fx.Databases())
+        Assert.DoesNotContain("Shop_1_5_0-beta_Sales", Fx.Databases())
+    End Sub
 End Class

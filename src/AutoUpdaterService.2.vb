@@ -438,19 +438,20 @@ Partial Public Class AutoUpdaterService
                                 lastVersion = New NuGetVersion(NuGetVersion.Parse(deletedVersion))
 
                                 Dim findPackageByIdResource As FindPackageByIdResource = source.GetResource(Of FindPackageByIdResource)
-                                Dim cache As New SourceCacheContext()
-                                cache.NoCache = True
-                                ' Blocks synchronously on the async call.
-                                Dim versions As IEnumerable(Of NuGetVersion) = findPackageByIdResource.GetAllVersionsAsync(packageName, cache, NullLogger.Instance, Threading.CancellationToken.None).Result
-                                If versions IsNot Nothing Then
-                                    'Restituisce la pirma versione uguale o inferiore a quella indicata, non la indicata
-                                    realVersion = versions.Where(Function(v) v <= lastVersion).FirstOrDefault
-                                    If realVersion IsNot Nothing Then
-                                        Dim updateres As PackageUpdateResource = source.GetResource(Of PackageUpdateResource)
-                                        Dim pid As PackageIdentity = New PackageIdentity(packageName, realVersion)
-                                        updateres.Delete(pid.Id, pid.Version.ToString(), Function(s) Nothing, Function(s) True, False, NullLogger.Instance)
+                                Using cache As New SourceCacheContext()
+                                    cache.NoCache = True
+                                    ' Blocks synchronously on the async call.
+                                    Dim versions As IEnumerable(Of NuGetVersion) = findPackageByIdResource.GetAllVersionsAsync(packageName, cache, NullLogger.Instance, Threading.CancellationToken.None).Result
+                                    If versions IsNot Nothing Then
+                                        'Restituisce la pirma versione uguale o inferiore a quella indicata, non la indicata
+                                        realVersion = versions.Where(Function(v) v <= lastVersion).Max()
+                                        If realVersion IsNot Nothing Then
+                                            Dim updateres As PackageUpdateResource = source.GetResource(Of PackageUpdateResource)
+                                            Dim pid As PackageIdentity = New PackageIdentity(packageName, realVersion)
+                                            updateres.Delete(pid.Id, pid.Version.ToString(), Function(s) Nothing, Function(s) True, False, NullLogger.Instance)
+                                        End If
                                     End If
-                                End If
+                                End Using
                             End If
 
                             ' For package "Foo" and version "1.2.0", this gives

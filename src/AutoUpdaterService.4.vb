@@ -236,9 +236,10 @@ Partial Class AutoUpdaterService
             targetApp.VirtualDirectories.First().PhysicalPath = currentPhysicalPath
             srvMgr.CommitChanges()
 
-            ' targetSite was read before the commit, and the application is looked up under
-            ' its new path.
-            targetApp = targetSite.Applications(currentVirtualPath)
+            ' A committed manager is read-only, so a fresh one is fetched, and the application
+            ' is looked up under its new path.
+            srvMgr = getServerManager(siteName)
+            targetApp = getSite(srvMgr, siteName).Applications(currentVirtualPath)
             Dim conf As Microsoft.Web.Administration.Configuration = targetApp.GetWebConfiguration()
             Dim appSettingsSection As Microsoft.Web.Administration.ConfigurationElement = conf.GetSection("appSettings")
             Dim appSettingsCollection As Microsoft.Web.Administration.ConfigurationElementCollection = appSettingsSection.GetCollection()

@@ -65,7 +65,11 @@ Partial Public Class AutoUpdaterService
 
                 Try
                     Thread.Sleep(2000)
-                    Directory.Move(originPath, destPath)
+                    If Directory.Exists(destPath) Then
+                        CopyAll(New DirectoryInfo(originPath), New DirectoryInfo(destPath))
+                    Else
+                        Directory.Move(originPath, destPath)
+                    End If
                 Catch ex1 As Exception
                     ' The reported error pairs the lock report with the first failure's message,
                     ' not with the last attempt's.
@@ -202,12 +206,13 @@ Partial Public Class AutoUpdaterService
 
                     ' The list keeps one entry per pid, so a process holding several files is
                     ' ended only once.
-                    For Each hi As handleInfo In val
-
+                    For i As Integer = 0 To val.Count - 1
+                        Dim hi As handleInfo = val(i)
                         If hi.pid = x.pid Then
                             flag = True
                             If x.path.Length >= hi.path.Length Then Exit For
                             hi.path = x.path
+                            val(i) = hi
                             Exit For
                         End If
 

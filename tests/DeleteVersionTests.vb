@@ -33,7 +33,14 @@ Public Class DeleteVersionTests
 
     <Fact>
     Public Sub DeletesTheVersionItsFolderDatabasesAndPackage()
+        ' The local feed also holds packages as plain files, 1.1.0 and an older one.
+        Dim packages = Path.GetDirectoryName(LocalPackage)
+        Fx.AddPackage("Shop", "1.0.0", "", folder:=packages)
+        Fx.AddPackage("Shop", "1.1.0", "", folder:=packages)
         Fx.Client.deleteVersion("Shop", "Default Web Site", Fx.SiteFolder("Shop"), "/Shop", "Shop", "1.2.0", "1.1.0")
+        Assert.False(File.Exists(Path.Combine(packages, "Shop.1.1.0.nupkg")))
+        Assert.True(File.Exists(Path.Combine(packages, "Shop.1.0.0.nupkg")))
+        File.Delete(Path.Combine(packages, "Shop.1.0.0.nupkg"))
         Assert.Equal({"/", "/Shop", "/Shop_1_3_0"}, Applications())
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_1_0")))
         Assert.False(Directory.Exists(LocalPackage))

@@ -174,6 +174,8 @@ Partial Public Class AutoUpdaterService
         Dim oldDBName As String = Nothing
         Dim newDBName As String = Nothing
         Dim currentApppool As String = Nothing
+        ' The running version's DisableCronJobs, read below; the undo of its config puts it back.
+        Dim disableCronJobs As Object = Nothing
 
         Dim normalizedProjectName As String = NormalizeString(projectName)
         Dim log1 As String = Nothing
@@ -273,7 +275,6 @@ Partial Public Class AutoUpdaterService
             ' DisableCronJobs is read from the running version's config before its files move. It
             ' is passed to the new config so the new version keeps the same value, and it stays
             ' Nothing if the key is absent.
-            Dim disableCronJobs As Object = Nothing
             ' buscamos el valor desde la web que no deseamos renombrar
             For Each appSetting As Microsoft.Web.Administration.ConfigurationElement In wconfig.GetSection("appSettings").GetCollection()
                 If appSetting.GetAttribute("Key") IsNot Nothing Then
@@ -388,7 +389,7 @@ Partial Public Class AutoUpdaterService
                             exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
                         End Try
                         Try
-                            doSetCurrentVersion_undoModifyCurrentConfig(smgr, siteName, currentVirtualPath, oldVirtualPath, currentPhysicalPath, currentDBName)
+                            doSetCurrentVersion_undoModifyCurrentConfig(smgr, siteName, currentVirtualPath, oldVirtualPath, currentPhysicalPath, currentDBName, disableCronJobs)
                         Catch ex2 As Exception
                             exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
                         End Try
@@ -418,7 +419,7 @@ Partial Public Class AutoUpdaterService
                             exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
                         End Try
                         Try
-                            doSetCurrentVersion_undoModifyCurrentConfig(smgr, siteName, currentVirtualPath, oldVirtualPath, currentPhysicalPath, currentDBName)
+                            doSetCurrentVersion_undoModifyCurrentConfig(smgr, siteName, currentVirtualPath, oldVirtualPath, currentPhysicalPath, currentDBName, disableCronJobs)
                         Catch ex2 As Exception
                             exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
                         End Try
@@ -448,7 +449,7 @@ Partial Public Class AutoUpdaterService
                             exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
                         End Try
                         Try
-                            doSetCurrentVersion_undoModifyCurrentConfig(smgr, siteName, currentVirtualPath, oldVirtualPath, currentPhysicalPath, currentDBName)
+                            doSetCurrentVersion_undoModifyCurrentConfig(smgr, siteName, currentVirtualPath, oldVirtualPath, currentPhysicalPath, currentDBName, disableCronJobs)
                         Catch ex2 As Exception
                             exDesc &= "Additional error undoing actions." & ex2.Message & ControlChars.NewLine
                         End Try

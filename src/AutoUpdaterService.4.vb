@@ -501,10 +501,10 @@ Partial Class AutoUpdaterService
 
 
     ''' <summary>
-    ''' Reverses the path and folder move of the forward step. Only ConfConnectionString is set
-    ''' back to oldDBName here.
+    ''' Reverses the path and folder move of the forward step and gives DisableCronJobs back its
+    ''' value. Only ConfConnectionString is set back to oldDBName here.
     ''' </summary>
-    Private Sub doSetCurrentVersion_undoModifyCurrentConfig(srvMgr As Microsoft.Web.Administration.ServerManager, siteName As String, currentPath As String, newCurrentPath As String, currentPhysicalPath As String, oldDBName As String)
+    Private Sub doSetCurrentVersion_undoModifyCurrentConfig(srvMgr As Microsoft.Web.Administration.ServerManager, siteName As String, currentPath As String, newCurrentPath As String, currentPhysicalPath As String, oldDBName As String, disableCronJobs As Object)
         Dim eMsg As String = Nothing
         Try
             eMsg = "WelveTia.doSetCurrentVersion_undoModifyCurrentConfig.Enter:siteName={0};currentPath={1};newCurrentPath={2};currentPhysicalPath={3};oldDBName={4}"
@@ -518,6 +518,13 @@ Partial Class AutoUpdaterService
 
             srvMgr = getServerManager(siteName)
             targetApp = getSite(srvMgr, siteName).Applications(currentPath)
+            For Each element As Microsoft.Web.Administration.ConfigurationElement In targetApp.GetWebConfiguration().GetSection("appSettings").GetCollection()
+                Dim key As ConfigurationAttribute = element.GetAttribute("Key")
+                If key IsNot Nothing AndAlso key.Value.ToString() = "DisableCronJobs" AndAlso element.GetAttribute("Value") IsNot Nothing Then
+                    element.GetAttribute("Value").Value = disableCronJobs
+                End If
+            Next
+            srvMgr.CommitChanges()
 
             Try
                 Dim webconf = getConfigurationWebConfig(targetApp)

@@ -76,6 +76,7 @@ Public Class SetCurrentVersionTests
         Assert.Equal({"Id"}, Fx.Columns("Sales", "Orders"))
         Assert.Equal({"/", "/Shop", "/Shop_1_4_0"}, Applications())
         Assert.Equal("Shop", File.ReadAllText(Path.Combine(Fx.SiteFolder("Shop"), "index.html")))
+        Assert.Contains("key=""DisableCronJobs"" value=""false""", WebConfig("Shop"))
         Assert.False(Directory.Exists(Fx.SiteFolder("Shop_1_2_0")))
     End Sub
 End Class

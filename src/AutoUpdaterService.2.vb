@@ -16,7 +16,6 @@ Imports NuGet.Packaging.Core
 Imports NuGet.Protocol.Core.Types
 Imports NuGet.Versioning
 Imports Oracle.ManagedDataAccess.Client
-Imports Oracle.ManagedDataAccess.Types
 Imports System.Net.Http
 Imports Newtonsoft.Json
 Imports System.Text

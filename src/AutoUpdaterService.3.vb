@@ -2,17 +2,14 @@ Option Compare Text
 Option Strict Off
 Imports System.IO
 Imports System.ServiceModel
-Imports OBRIVIA.AutoUpdaterConfig
 Imports Microsoft.Web.Administration
 Imports System.Security.AccessControl
 Imports System.ServiceModel.Discovery
 Imports System.Management
 Imports System.Data.SqlClient
 Imports System.Configuration
-Imports OBRIVIA.AutoScalerServiceReference
 Imports System.Threading
 Imports System.Web
-Imports OBRIVIA.AutoUpdater
 Partial Public Class AutoUpdaterService
     Implements IAutoUpdaterService
 

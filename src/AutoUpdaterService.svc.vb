@@ -3,17 +3,12 @@ Option Compare Text
 Imports System.Data.SqlClient
 Imports System.Net.Http
 Imports System.Web
-Imports CURD.DAC
-Imports CURD.Metadata
-Imports CURD.SqlServerSyntax
-Imports OBRIVIA.WelveTias.GenDictionaryFunctionality
 Imports Microsoft.Web.Administration
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports NuGet.Common
 Imports NuGet.Configuration
 Imports NuGet.Packaging
-Imports NuGet.PackageManagement
 Imports NuGet.Protocol
 Imports NuGet.Protocol.Core.Types
 Imports NuGet.Versioning

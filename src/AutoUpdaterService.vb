@@ -21,7 +21,6 @@ Imports Newtonsoft.Json.Linq
 Imports Microsoft.SqlServer.Dac
 Imports Microsoft.SqlServer.Management.Common
 Imports Microsoft.SqlServer.Management.Smo
-Imports Microsoft.SqlServer.Management.Smo.Agent
 Imports Oracle.ManagedDataAccess.Client
 Imports System.Linq
 

@@ -135,7 +135,7 @@ Partial Public Class AutoUpdaterService
 
                     Catch ex As Exception
                         Dim msg As String = "WelveTia.getInstalledVersion" + ".Error checking version at " + app.Path + "." + ex.ToString()
-                        Log(msg, EventLogEntryType.[Error])
+                        Log(msg, EventLogEntryType.Error)
                     End Try
                 End If
             Next
@@ -152,7 +152,7 @@ Partial Public Class AutoUpdaterService
 
         Catch ex As Exception
             Dim msg As String = "WelveTia.getInstalledVersion" + ":" + ex.ToString()
-            Log(msg, EventLogEntryType.[Error])
+            Log(msg, EventLogEntryType.Error)
             Throw New ServiceModel.FaultException("AutoUpdaterService.getInstalledVersions" + ":" + ex.Message)
         End Try
 
@@ -199,7 +199,7 @@ Partial Public Class AutoUpdaterService
         ' dropped. Every other non-letter, non-digit becomes "_". For example, "Città Nuova"
         ' becomes "Citta_Nuova". Different names can therefore normalize to the same result.
         Dim newText = s.Normalize(System.Text.NormalizationForm.FormD)
-        For i = 0 To newText.Length - 1 Step 1
+        For i = 0 To newText.Length - 1
             Dim c = newText(i)
             'If it's not a diacratic
             If System.Globalization.CharUnicodeInfo.GetUnicodeCategory(c) <> System.Globalization.UnicodeCategory.NonSpacingMark Then

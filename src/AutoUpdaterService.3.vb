@@ -75,7 +75,7 @@ Partial Public Class AutoUpdaterService
             Try
                 ' Stopping the pool releases the locks the running site holds on its files, so the
                 ' move can go through.
-                srvmgr.ApplicationPools(appPoolName).[Stop]()
+                srvmgr.ApplicationPools(appPoolName).Stop()
                 srvmgr.CommitChanges()
                 srvmgr = getServerManager(siteName)
             Catch ex As Exception
@@ -116,7 +116,7 @@ Partial Public Class AutoUpdaterService
                             Thread.Sleep(5000)
                         End If
                     End Try
-                Loop While succeeded = False
+                Loop Until succeeded
                 srvmgr = getServerManager(siteName)
             Catch ex As Exception
                 Throw New Exception("Error restarting application pool " & appPoolName & ":" & ControlChars.NewLine & ex.ToString())
@@ -179,7 +179,7 @@ Partial Public Class AutoUpdaterService
 
         Try
             ' MISSATGES D'AVISOS CAP AL SEGON PLA
-            If AutoUpdaterService.Cfg.UpdateForceUpdate = False Then
+            If Not Cfg.UpdateForceUpdate Then
                 Cfg.StatusText = "Checking for warnings"
                 ' es mes fora del constructor perque l'objecte cfg nomes es pot tenir dins el thread
                 Dim returnSetVersion As Boolean = checkSetVersionWarnings(projectName, siteName, currentPhysicalPath, currentVirtualPath, packageName, currentVersion, newVersion)
@@ -196,10 +196,10 @@ Partial Public Class AutoUpdaterService
 
             ' A trailing backslash is enforced on every physical path so later joins and moves get
             ' the same form.
-            If currentPhysicalPath.EndsWith("\") = False Then
+            If Not currentPhysicalPath.EndsWith("\") Then
                 currentPhysicalPath = currentPhysicalPath & "\"
             End If
-            If newPhysicalPath.EndsWith("\") = False Then
+            If Not newPhysicalPath.EndsWith("\") Then
                 newPhysicalPath = newPhysicalPath & "\"
             End If
 
@@ -214,7 +214,7 @@ Partial Public Class AutoUpdaterService
 
             Dim di As New DirectoryInfo(currentPhysicalPath)
             oldPhysicalPath = getOldPhysicalPath(di, normalizedProjectName, currentVersion)
-            If oldPhysicalPath.EndsWith("\") = False Then oldPhysicalPath = oldPhysicalPath & "\"
+            If Not oldPhysicalPath.EndsWith("\") Then oldPhysicalPath = oldPhysicalPath & "\"
 
             'eliminem el path de el las versiones anteriores a la actual que hayan quedado descargadas
             deleteDirectoryAbsolute(oldPhysicalPath)
@@ -259,7 +259,7 @@ Partial Public Class AutoUpdaterService
             If Cfg.DataModels IsNot Nothing AndAlso Cfg.DataModels.Count > 0 Then
                 For Each dbItem As ObriviaDataModel In Cfg.DataModels
 
-                    If dbItem.UpdateDataModel = True And dbItem.BackupDataModel = True Then
+                    If dbItem.UpdateDataModel AndAlso dbItem.BackupDataModel Then
                         Cfg.StatusText = "Renaming old database " & dbItem.dbName
                         doSetCurrentVersion_doRenameCurrentDatabase(dbItem.MasterConnectionString, dbItem.dbName, getOldDatabaseName(normalizedProjectName, currentVersion, dbItem.DacPacName))
                         Cfg.StatusText = "Renaming new database " & dbItem.dbName
@@ -487,7 +487,7 @@ Partial Public Class AutoUpdaterService
 
                 log1 = "WelveTia.SetCurrentVersion.Error:projectName={0};siteName={1};packageName={2};currentVersion={3};currentVirtualPath={4};currentPhysicalPath={5};newVersion={6};newVirtualPath={7};newPhysicalPath={8};currentDBName={9}"
                 log1 = String.Format(log1, projectName, siteName, packageName, currentVersion, currentVirtualPath, currentPhysicalPath, newVersion, newVirtualPath, newPhysicalPath, currentDBName)
-                Log(log1, EventLogEntryType.[Error])
+                Log(log1, EventLogEntryType.Error)
 
 
                 Log(ex.ToString(), EventLogEntryType.Error)

@@ -161,9 +161,9 @@ Partial Class AutoUpdaterService
     ''' </summary>
     Private Sub doSetCurrentVersion_doCopyNewFiles(srvMgr As Microsoft.Web.Administration.ServerManager, siteName As String, appPoolName As String, currentPhysicalPath As String, newPhysicalPath As String)
         Try
-            Log(String.Format("AutoUpdaterService.doSetCurrentVersion_doCopyNewFiles.Enter.siteName={0};appPoolName={1};currentPhysicalPath={2};newPhysicalPath={3}", siteName, appPoolName, currentPhysicalPath, newPhysicalPath), EventLogEntryType.[Information])
+            Log(String.Format("AutoUpdaterService.doSetCurrentVersion_doCopyNewFiles.Enter.siteName={0};appPoolName={1};currentPhysicalPath={2};newPhysicalPath={3}", siteName, appPoolName, currentPhysicalPath, newPhysicalPath), EventLogEntryType.Information)
             Try
-                srvMgr.ApplicationPools(appPoolName).[Stop]()
+                srvMgr.ApplicationPools(appPoolName).Stop()
                 srvMgr.CommitChanges()
                 ' A fresh manager is fetched after the stop, and the restart in Finally uses
                 ' it. If Stop threw, the caller's manager is used instead.
@@ -176,7 +176,7 @@ Partial Class AutoUpdaterService
             Catch ex As Exception
                 Throw ex
             End Try
-            Log(String.Format("AutoUpdaterService.doSetCurrentVersion_doCopyNewFiles.Exit.siteName={0};appPoolName={1};currentPhysicalPath={2};newPhysicalPath={3}", siteName, appPoolName, currentPhysicalPath, newPhysicalPath), EventLogEntryType.[Information])
+            Log(String.Format("AutoUpdaterService.doSetCurrentVersion_doCopyNewFiles.Exit.siteName={0};appPoolName={1};currentPhysicalPath={2};newPhysicalPath={3}", siteName, appPoolName, currentPhysicalPath, newPhysicalPath), EventLogEntryType.Information)
 
         Catch ex As Exception
             Log(String.Format("AutoUpdaterService.doSetCurrentVersion_doCopyNewFiles.ERROR.{0}", ex.ToString()), EventLogEntryType.Error)
@@ -303,7 +303,7 @@ Partial Class AutoUpdaterService
     ''' </summary>
     Private Sub doSetCurrentVersion_restartPool(srvMgr As Microsoft.Web.Administration.ServerManager, siteName As String, appPoolName As String)
         Try
-            srvMgr.ApplicationPools(appPoolName).[Stop]()
+            srvMgr.ApplicationPools(appPoolName).Stop()
             srvMgr.CommitChanges()
             srvMgr = getServerManager(siteName)
         Catch ex As Exception

@@ -214,7 +214,7 @@ Partial Public Class AutoUpdaterService
                     Next
 
                     ' The service's own pid is skipped so that it never ends itself.
-                    If flag = False AndAlso x.pid <> p AndAlso (IncludeW3wp Or Not x.name.ToLower().Contains("w3wp")) Then
+                    If Not flag AndAlso x.pid <> p AndAlso (IncludeW3wp Or Not x.name.ToLower().Contains("w3wp")) Then
                         val.Add(x)
                     End If
                 End If

@@ -72,7 +72,7 @@ Partial Public Class AutoUpdaterService
                 ' The database list is cached by SMO, so it is refreshed before checking for a
                 ' copy left by an earlier run.
                 SourceServer.Databases.Refresh()
-                If (SourceServer.Databases.Contains(restoreDbName) = True) Then
+                If SourceServer.Databases.Contains(restoreDbName) Then
                     ' KillDatabase ends open connections and drops the old copy so the restore can
                     ' take its name.
                     SourceServer.KillDatabase(restoreDbName)

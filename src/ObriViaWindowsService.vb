@@ -54,7 +54,7 @@ Public Class ObriviaWindowsService
     Public Shared Sub Main(ByVal args As String())
         Try
             Dim servicePath As String = System.Reflection.Assembly.GetExecutingAssembly().Location
-            Dim params As [String]() = Nothing
+            Dim params As String() = Nothing
             Dim successMessage As String = ""
 
             ' With no arguments the process was started by the service control manager. "/I"
@@ -63,10 +63,10 @@ Public Class ObriviaWindowsService
             If (args.Length > 0) Then
                 Select Case (args(0).ToUpper())
                     Case "/I"
-                        params = New [String]() {servicePath}
+                        params = New String() {servicePath}
                         successMessage = "Service installed sucessfully!"
                     Case "/U"
-                        params = New [String]() {"/u", servicePath}
+                        params = New String() {"/u", servicePath}
                         successMessage = "Service uninstalled sucessfully!"
                     Case Else
                         Throw New ArgumentException("Invalid command line argument.")

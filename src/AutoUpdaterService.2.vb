@@ -65,8 +65,6 @@ Partial Public Class AutoUpdaterService
                 deletedVersion.ReleaseNotes = updateInfo.ReleaseNotes
             End If
 
-            Dim minVersionInstalled = VersionLocal
-
             Dim SrvMgr = getServerManager(currentSite)
             Dim ObriviaSite As Site = getSite(SrvMgr, currentSite)
 
@@ -81,8 +79,8 @@ Partial Public Class AutoUpdaterService
                     Dim webConfig As ConnectionStringsSection = getConfigurationWebConfig(app).ConnectionStrings
                     For Each constring As ConnectionStringSettings In webConfig.ConnectionStrings
                         ' Option Compare Text makes this name match ignore case.
-                        If (constring.Name IsNot Nothing) AndAlso constring.Name.ToString = "ConfConnectionString" Then
-                            Dim csb As SqlClient.SqlConnectionStringBuilder = New SqlClient.SqlConnectionStringBuilder(constring.ConnectionString.ToString())
+                        If (constring.Name IsNot Nothing) AndAlso constring.Name = "ConfConnectionString" Then
+                            Dim csb As SqlClient.SqlConnectionStringBuilder = New SqlClient.SqlConnectionStringBuilder(constring.ConnectionString)
                             csb.TrustServerCertificate = True
                             currentObriviaVersion.DatabaseName = csb.InitialCatalog
                             Exit For
@@ -105,8 +103,8 @@ Partial Public Class AutoUpdaterService
 
                         Dim webConfig As ConnectionStringsSection = getConfigurationWebConfig(app).ConnectionStrings
                         For Each constring As ConnectionStringSettings In webConfig.ConnectionStrings
-                            If (constring.Name IsNot Nothing) AndAlso constring.Name.ToString = "ConfConnectionString" Then
-                                Dim csb As SqlClient.SqlConnectionStringBuilder = New SqlClient.SqlConnectionStringBuilder(constring.ConnectionString.ToString())
+                            If (constring.Name IsNot Nothing) AndAlso constring.Name = "ConfConnectionString" Then
+                                Dim csb As SqlClient.SqlConnectionStringBuilder = New SqlClient.SqlConnectionStringBuilder(constring.ConnectionString)
                                 csb.TrustServerCertificate = True
                                 OldVersion.DatabaseName = csb.InitialCatalog
 
@@ -119,7 +117,7 @@ Partial Public Class AutoUpdaterService
                         Dim versionOldNumber As NuGetVersion = NuGetVersion.Parse(OldVersion.VersionNumber)
 
                         ' Versions below the running one are old. Equal or higher ones are new.
-                        If versionOldNumber < minVersionInstalled Then
+                        If versionOldNumber < VersionLocal Then
                             OldVersion.IsOld = True
                         Else
                             OldVersion.IsNew = True
@@ -260,7 +258,6 @@ Partial Public Class AutoUpdaterService
             Dim ObriviaProjectName As String = NormalizeString(projectName)
             'Delete all versions and the whole project
             For Each app In ObriviaSite.Applications
-                Dim appConfig = app.GetWebConfiguration()
                 ' The current version is deleted by passing currentVersion as both the running and
                 ' the deleted version, with forceDelete set.
                 If app.Path.ToLower.Equals(virtualPath.ToLower) Then
@@ -274,7 +271,7 @@ Partial Public Class AutoUpdaterService
                         ' Applications under the project name whose suffix is not a valid version
                         ' are left in place.
                         OldVersion = app.Path.Substring(ObriviaProjectName.Length + 2).Replace("_", ".")
-                        Dim versionOldNumber As NuGetVersion = NuGetVersion.Parse(OldVersion)
+                        NuGetVersion.Parse(OldVersion)
                     Catch
                         OldVersion = ""
                     End Try
@@ -325,8 +322,8 @@ Partial Public Class AutoUpdaterService
 
             Dim webConfig As ConnectionStringsSection = getConfigurationWebConfig(currentApp).ConnectionStrings
             For Each constring As ConnectionStringSettings In webConfig.ConnectionStrings
-                If (constring.Name IsNot Nothing) AndAlso constring.Name.ToString = "ConfConnectionString" Then
-                    ConnStr = constring.ConnectionString.ToString
+                If (constring.Name IsNot Nothing) AndAlso constring.Name = "ConfConnectionString" Then
+                    ConnStr = constring.ConnectionString
                     Exit For
                 End If
             Next
@@ -344,7 +341,7 @@ Partial Public Class AutoUpdaterService
                             ' application's own path the parse fails, and only a forced delete
                             ' then matches it by taking deletedVersion.
                             OldVersion = app.Path.Substring(ObriviaProjectName.Length + 2).Replace("_", ".")
-                            Dim versionOldNumber As NuGetVersion = NuGetVersion.Parse(OldVersion)
+                            NuGetVersion.Parse(OldVersion)
                         Catch
                             OldVersion = ""
                             If app.Path.ToLower.Equals(currentVirtualPath.ToLower) Then
@@ -378,8 +375,8 @@ Partial Public Class AutoUpdaterService
                             Dim MasterConnString As String = Nothing
                             Dim webConfigApp As ConnectionStringsSection = getConfigurationWebConfig(app).ConnectionStrings
                             For Each constring As ConnectionStringSettings In webConfigApp.ConnectionStrings
-                                If (constring.Name IsNot Nothing) AndAlso constring.Name.ToString = "ConfConnectionString" Then
-                                    MasterConnString = constring.ConnectionString.ToString()
+                                If (constring.Name IsNot Nothing) AndAlso constring.Name = "ConfConnectionString" Then
+                                    MasterConnString = constring.ConnectionString
                                     Dim csb As SqlClient.SqlConnectionStringBuilder = New SqlClient.SqlConnectionStringBuilder(MasterConnString)
                                     csb.TrustServerCertificate = True
                                     ' When the current version itself is forced out, its own
@@ -434,7 +431,7 @@ Partial Public Class AutoUpdaterService
 
                             ' With no deleted version, the package feed is left untouched.
                             If deletedVersion <> "" Then
-                                lastVersion = New NuGetVersion(NuGetVersion.Parse(deletedVersion))
+                                lastVersion = NuGetVersion.Parse(deletedVersion)
 
                                 Dim findPackageByIdResource As FindPackageByIdResource = source.GetResource(Of FindPackageByIdResource)
                                 Using cache As New SourceCacheContext()
@@ -446,8 +443,7 @@ Partial Public Class AutoUpdaterService
                                         realVersion = versions.Where(Function(v) v <= lastVersion).Max()
                                         If realVersion IsNot Nothing Then
                                             Dim updateres As PackageUpdateResource = source.GetResource(Of PackageUpdateResource)
-                                            Dim pid As PackageIdentity = New PackageIdentity(packageName, realVersion)
-                                            updateres.Delete(pid.Id, pid.Version.ToString(), Function(s) Nothing, Function(s) True, False, NullLogger.Instance)
+                                            updateres.Delete(packageName, realVersion.ToString(), Function(s) Nothing, Function(s) True, False, NullLogger.Instance)
                                         End If
                                     End If
                                 End Using

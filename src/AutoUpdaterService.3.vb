@@ -182,8 +182,7 @@ Partial Public Class AutoUpdaterService
             If Not Cfg.UpdateForceUpdate Then
                 Cfg.StatusText = "Checking for warnings"
                 ' es mes fora del constructor perque l'objecte cfg nomes es pot tenir dins el thread
-                Dim returnSetVersion As Boolean = checkSetVersionWarnings(projectName, siteName, currentPhysicalPath, currentVirtualPath, packageName, currentVersion, newVersion)
-                If (returnSetVersion) Then
+                If checkSetVersionWarnings(projectName, siteName, currentPhysicalPath, currentVirtualPath, packageName, currentVersion, newVersion) Then
                     Return
                 End If
             End If

@@ -78,9 +78,9 @@ Partial Class AutoUpdaterService
                     ' ConfConnectionString always gets oldDbname. Other entries change only
                     ' when a data model names them, compared case-insensitively. Anything else
                     ' is left untouched.
-                    If Not conStrObj.Name Is Nothing AndAlso conStrObj.Name.ToString() = "ConfConnectionString" Then
+                    If Not conStrObj.Name Is Nothing AndAlso conStrObj.Name = "ConfConnectionString" Then
                         Dim sqlcStr As SqlConnectionStringBuilder
-                        sqlcStr = New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                        sqlcStr = New SqlConnectionStringBuilder(conStrObj.ConnectionString)
                         sqlcStr.TrustServerCertificate = True
                         sqlcStr.InitialCatalog = oldDbname
                         conStrObj.ConnectionString = sqlcStr.ConnectionString
@@ -97,11 +97,11 @@ Partial Class AutoUpdaterService
                                 ' The Oracle string is rebuilt from Data Source, User Id and
                                 ' Password only. Any other keywords in the original are not
                                 ' carried over, and no database name is switched.
-                                csb = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                                csb = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder(conStrObj.ConnectionString)
                                 Dim connectionString As String = String.Format("Data Source={0};User Id={1};Password={2};", DirectCast(csb, Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder).DataSource, DirectCast(csb, Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder).UserID, DirectCast(csb, Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder).Password)
                                 conStrObj.ConnectionString = connectionString
                             Else
-                                csb = New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                                csb = New SqlConnectionStringBuilder(conStrObj.ConnectionString)
                                 DirectCast(csb, SqlConnectionStringBuilder).TrustServerCertificate = True
                                 ' The SQL Server catalog is derived from project, version and
                                 ' dacpac, not taken from the data model's own dbName.
@@ -123,9 +123,9 @@ Partial Class AutoUpdaterService
                 Dim rootNode As XmlNode = xmlDoc.DocumentElement.Item("connectionStrings")
                 For Each conStrObj As XmlElement In rootNode.ChildNodes
                     If conStrObj.HasAttribute("name") Then
-                        If conStrObj.Attributes("name").Value.ToString() = "ConfConnectionString" Then
+                        If conStrObj.Attributes("name").Value = "ConfConnectionString" Then
                             Dim sqlcStr As SqlConnectionStringBuilder
-                            sqlcStr = New SqlConnectionStringBuilder(conStrObj.Attributes("connectionString").Value.ToString())
+                            sqlcStr = New SqlConnectionStringBuilder(conStrObj.Attributes("connectionString").Value)
                             sqlcStr.TrustServerCertificate = True
                             sqlcStr.InitialCatalog = oldDbname
                             conStrObj.Attributes("connectionString").Value = sqlcStr.ConnectionString
@@ -135,7 +135,7 @@ Partial Class AutoUpdaterService
                                                Select myDataModel
                             If myDataModelQ.Count > 0 Then
                                 Dim sqlcStr As SqlConnectionStringBuilder
-                                sqlcStr = New SqlConnectionStringBuilder(conStrObj.Attributes("connectionString").Value.ToString())
+                                sqlcStr = New SqlConnectionStringBuilder(conStrObj.Attributes("connectionString").Value)
                                 sqlcStr.TrustServerCertificate = True
                                 sqlcStr.InitialCatalog = getOldDatabaseName(internalProjectName, currentVersion, myDataModelQ(0).DacPacName)
                                 conStrObj.Attributes("connectionString").Value = sqlcStr.ConnectionString
@@ -259,9 +259,9 @@ Partial Class AutoUpdaterService
             Dim webconf = getConfigurationWebConfig(targetApp)
             Dim conString As ConnectionStringsSection = webconf.ConnectionStrings
             For Each conStrObj As ConnectionStringSettings In conString.ConnectionStrings
-                If Not conStrObj.Name Is Nothing AndAlso conStrObj.Name.ToString() = "ConfConnectionString" Then
+                If Not conStrObj.Name Is Nothing AndAlso conStrObj.Name = "ConfConnectionString" Then
                     Dim sqlcStr As SqlConnectionStringBuilder
-                    sqlcStr = New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                    sqlcStr = New SqlConnectionStringBuilder(conStrObj.ConnectionString)
                     sqlcStr.TrustServerCertificate = True
                     sqlcStr.InitialCatalog = currentDBName
                     conStrObj.ConnectionString = sqlcStr.ConnectionString
@@ -273,11 +273,11 @@ Partial Class AutoUpdaterService
                     If myDataModelQ.Count > 0 Then
                         Dim csb As DbConnectionStringBuilder
                         If conStrObj.ProviderName.ToLower() = "oracle.manageddataaccess.client" Then
-                            csb = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                            csb = New Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder(conStrObj.ConnectionString)
                             Dim connectionString As String = String.Format("Data Source={0};User Id={1};Password={2};", DirectCast(csb, Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder).DataSource, DirectCast(csb, Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder).UserID, DirectCast(csb, Oracle.ManagedDataAccess.Client.OracleConnectionStringBuilder).Password)
                             conStrObj.ConnectionString = connectionString
                         Else
-                            csb = New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                            csb = New SqlConnectionStringBuilder(conStrObj.ConnectionString)
                             DirectCast(csb, SqlConnectionStringBuilder).TrustServerCertificate = True
                             DirectCast(csb, SqlConnectionStringBuilder).InitialCatalog = myDataModelQ(0).dbName
                             conStrObj.ConnectionString = csb.ConnectionString
@@ -531,9 +531,9 @@ Partial Class AutoUpdaterService
                 Dim conString As ConnectionStringsSection = webconf.ConnectionStrings
                 For Each conStrObj As ConnectionStringSettings In conString.ConnectionStrings
                     If Not conStrObj.Name Is Nothing Then
-                        If conStrObj.Name.ToString() = "ConfConnectionString" Then
+                        If conStrObj.Name = "ConfConnectionString" Then
                             Dim sqlcStr As SqlConnectionStringBuilder
-                            sqlcStr = New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                            sqlcStr = New SqlConnectionStringBuilder(conStrObj.ConnectionString)
                             sqlcStr.TrustServerCertificate = True
                             sqlcStr.InitialCatalog = oldDBName
                             conStrObj.ConnectionString = sqlcStr.ConnectionString
@@ -547,7 +547,7 @@ Partial Class AutoUpdaterService
                 For Each conStrObj As ConnectionStringSettings In conString.ConnectionStrings
                     Dim dbItem As ObriviaDataModel = Cfg.DataModels.FirstOrDefault(Function(m) m.Name.ToLower().Equals(conStrObj.Name.ToLower()) AndAlso m.UpdateDataModel AndAlso m.BackupDataModel)
                     If dbItem IsNot Nothing Then
-                        Dim sqlcStr As New SqlConnectionStringBuilder(conStrObj.ConnectionString.ToString())
+                        Dim sqlcStr As New SqlConnectionStringBuilder(conStrObj.ConnectionString)
                         sqlcStr.InitialCatalog = dbItem.dbName
                         conStrObj.ConnectionString = sqlcStr.ConnectionString
                     End If
@@ -565,9 +565,9 @@ Partial Class AutoUpdaterService
                 Dim rootNode As XmlNode = xmlDoc.DocumentElement.Item("connectionStrings")
                 For Each conStrObj As XmlElement In rootNode.ChildNodes
                     If conStrObj.HasAttribute("name") Then
-                        If conStrObj.Attributes("name").Value.ToString() = "ConfConnectionString" Then
+                        If conStrObj.Attributes("name").Value = "ConfConnectionString" Then
                             Dim sqlcStr As SqlConnectionStringBuilder
-                            sqlcStr = New SqlConnectionStringBuilder(conStrObj.Attributes("connectionString").Value.ToString())
+                            sqlcStr = New SqlConnectionStringBuilder(conStrObj.Attributes("connectionString").Value)
                             sqlcStr.TrustServerCertificate = True
                             sqlcStr.InitialCatalog = oldDBName
                             conStrObj.Attributes("connectionString").Value = sqlcStr.ConnectionString

@@ -81,7 +81,7 @@ Partial Public Class AutoUpdaterService
                 restore = New Restore
                 ' This method sets no backup handler, so after 0 the progress jumps straight into
                 ' the 50–100 restore range.
-                AddHandler CType(restore, Microsoft.SqlServer.Management.Smo.BackupRestoreBase).PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_RestorePercentComplete
+                AddHandler restore.PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_RestorePercentComplete
 
                 restore.Devices.Add(bdi)
                 restore.Database = restoreDbName
@@ -142,7 +142,7 @@ Partial Public Class AutoUpdaterService
             Log("WelveTia.doUpdateNewVersion_UpdateDatamodel.Enter", EventLogEntryType.Information)
 
             'Dacpac Location
-            Dim dacPacPath As String = updatePath & "\" & PackageName & "." & newVersion & "\content\sql" & "\" & model.DacPacName & ".dacpac"
+            Dim dacPacPath As String = updatePath & "\" & PackageName & "." & newVersion & "\content\sql\" & model.DacPacName & ".dacpac"
             Log("Updating with dacpac: " & dacPacPath, EventLogEntryType.Information)
             ' The model is held in memory rather than in a temporary file.
             Dim package As DacPackage = DacPackage.Load(dacPacPath, DacSchemaModelStorageType.Memory)
@@ -249,18 +249,18 @@ Partial Public Class AutoUpdaterService
                         ' the last one wins.
                         Dim cnnstringSectionWebConfig = getConfigurationWebConfig(iisApp).ConnectionStrings
                         For Each cnnsetting As System.Configuration.ConnectionStringSettings In cnnstringSectionWebConfig.ConnectionStrings
-                            If (cnnsetting.Name.ToString.ToLower = dataModel.Name.ToString.ToLower) Then
+                            If (cnnsetting.Name.ToLower = dataModel.Name.ToLower) Then
                                 cnnsettings = cnnsetting
                             End If
                         Next
                         ' A row with no matching web.config entry is still added, with no
                         ' connection string and default flags.
                         If (Not IsNothing(cnnsettings)) Then
-                            Dim csb As New SqlConnectionStringBuilder(cnnsettings.ConnectionString.ToString)
+                            Dim csb As New SqlConnectionStringBuilder(cnnsettings.ConnectionString)
                             ' TrustServerCertificate is forced on for every connection string read
                             ' from web.config.
                             csb.TrustServerCertificate = True
-                            dataModel.ConnectionString = csb.ConnectionString.ToString
+                            dataModel.ConnectionString = csb.ConnectionString
 
                             If (dtCnnStrings.Columns.Contains("UpdateDataModel")) Then dataModel.UpdateDataModel = row("UpdateDataModel")
                             If (dtCnnStrings.Columns.Contains("DacPacName")) Then dataModel.DacPacName = row("DacPacName").ToString
@@ -324,7 +324,6 @@ Partial Public Class AutoUpdaterService
             ' An empty DacPacName is passed here, so this name can differ from the one built for a
             ' data model.
             Dim restoreDbName As String = getNewDatabaseName(internalProjectName, packVersion, "")
-            Dim backupFileRestorePath As String = restoreDbName
             Using SourceConnection As New SqlConnection(masterConnectionString)
                 'Get Default File path.
                 'Reference the server.
@@ -341,7 +340,7 @@ Partial Public Class AutoUpdaterService
                 backup.BackupSetDescription = currentDbName
                 backup.BackupSetName = currentDbName
                 backup.Database = currentDbName
-                AddHandler CType(backup, Microsoft.SqlServer.Management.Smo.BackupRestoreBase).PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_BackupPercentComplete
+                AddHandler backup.PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_BackupPercentComplete
                 Dim backupFileName As String = currentDbName & "_" & System.DateTime.Now.ToString("yyyyMMddhhmmss") & ".bak"
                 Dim bdi As New BackupDeviceItem(backupFileName, DeviceType.File)
                 backup.Devices.Add(bdi)
@@ -355,12 +354,12 @@ Partial Public Class AutoUpdaterService
                 Cfg.UpdateBackupProgress = 50
 
                 SourceServer.Databases.Refresh()
-                If SourceServer.Databases.Contains(backupFileRestorePath) Then
-                    SourceServer.KillDatabase(backupFileRestorePath)
+                If SourceServer.Databases.Contains(restoreDbName) Then
+                    SourceServer.KillDatabase(restoreDbName)
                 End If
 
                 restore = New Restore
-                AddHandler CType(restore, Microsoft.SqlServer.Management.Smo.BackupRestoreBase).PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_RestorePercentComplete
+                AddHandler restore.PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_RestorePercentComplete
 
                 restore.Devices.Add(bdi)
                 restore.Database = restoreDbName
@@ -402,8 +401,8 @@ Partial Public Class AutoUpdaterService
         Finally
             ' Handlers are detached so the SMO objects stop calling back into this service after
             ' the method ends.
-            If (backup IsNot Nothing) Then RemoveHandler CType(backup, Microsoft.SqlServer.Management.Smo.BackupRestoreBase).PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_BackupPercentComplete
-            If (restore IsNot Nothing) Then RemoveHandler CType(restore, Microsoft.SqlServer.Management.Smo.BackupRestoreBase).PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_RestorePercentComplete
+            If (backup IsNot Nothing) Then RemoveHandler backup.PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_BackupPercentComplete
+            If (restore IsNot Nothing) Then RemoveHandler restore.PercentComplete, AddressOf doUpdateNewVersion_BackUpAndRestoreDatabase_RestorePercentComplete
         End Try
     End Sub
     Private Sub doUpdateNewVersion_BackUpAndRestoreDatabase_BackupPercentComplete(sender As Object, e As PercentCompleteEventArgs)

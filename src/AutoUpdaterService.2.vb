@@ -41,7 +41,7 @@ Partial Public Class AutoUpdaterService
 
         Try
 
-            Dim deletedVersion As VersionInfo = Nothing
+            Dim updateVersion As VersionInfo = Nothing
             Dim currentObriviaVersion As VersionInfo = Nothing
             Dim ListVersioni As New List(Of VersionInfo)
 
@@ -57,12 +57,12 @@ Partial Public Class AutoUpdaterService
             ' An update entry is offered only when the repository version is strictly newer than
             ' the running one.
             If RemoteVersion > VersionLocal Then
-                deletedVersion = New VersionInfo()
-                deletedVersion.IsUpdate = True
-                deletedVersion.DatabaseName = ""
-                deletedVersion.VirtualPath = ""
-                deletedVersion.VersionNumber = updateInfo.LastVersion
-                deletedVersion.ReleaseNotes = updateInfo.ReleaseNotes
+                updateVersion = New VersionInfo()
+                updateVersion.IsUpdate = True
+                updateVersion.DatabaseName = ""
+                updateVersion.VirtualPath = ""
+                updateVersion.VersionNumber = updateInfo.LastVersion
+                updateVersion.ReleaseNotes = updateInfo.ReleaseNotes
             End If
 
             Dim SrvMgr = getServerManager(currentSite)
@@ -121,10 +121,10 @@ Partial Public Class AutoUpdaterService
                             OldVersion.IsOld = True
                         Else
                             OldVersion.IsNew = True
-                            If deletedVersion IsNot Nothing Then
+                            If updateVersion IsNot Nothing Then
                                 'the new version is already present
-                                If OldVersion.VersionNumber = deletedVersion.VersionNumber Then
-                                    deletedVersion = Nothing
+                                If OldVersion.VersionNumber = updateVersion.VersionNumber Then
+                                    updateVersion = Nothing
                                 End If
                             End If
                         End If
@@ -143,8 +143,8 @@ Partial Public Class AutoUpdaterService
             ' Result order is the current version first, then the available update if any, then
             ' the other versions in IIS order. If no application matches currentVirtualPath, the
             ' first item is Nothing.
-            If Not deletedVersion Is Nothing Then
-                ListVersioni.Insert(1, deletedVersion)
+            If Not updateVersion Is Nothing Then
+                ListVersioni.Insert(1, updateVersion)
             End If
             Return ListVersioni
 
@@ -415,8 +415,8 @@ Partial Public Class AutoUpdaterService
                             ' database, dropped through that model's own master connection.
                             For Each dataModel As ObriviaDataModel In Cfg.DataModels
                                 If dataModel.UpdateDataModel Then
-                                    Dim DbNameSf As String = getOldDatabaseName(ObriviaProjectName, OldVersion, dataModel.DacPacName)
-                                    doDeleteDatabase(dataModel.MasterConnectionString, DbNameSf)
+                                    Dim dataModelDbName As String = getOldDatabaseName(ObriviaProjectName, OldVersion, dataModel.DacPacName)
+                                    doDeleteDatabase(dataModel.MasterConnectionString, dataModelDbName)
                                 End If
                             Next
 

@@ -208,7 +208,7 @@ Partial Public Class AutoUpdaterService
             smgr = getServerManager(siteName)
             site = getSite(smgr, siteName)
 
-            Dim newApp As Application = site.Applications(currentVirtualPath)
+            Dim currentApp As Application = site.Applications(currentVirtualPath)
             oldVirtualPath = getOldVirtualPath(normalizedProjectName, currentVersion)
 
             Dim di As New DirectoryInfo(currentPhysicalPath)
@@ -219,7 +219,7 @@ Partial Public Class AutoUpdaterService
             deleteDirectoryAbsolute(oldPhysicalPath)
 
             doDeleteDatabase(masterConnectionString, oldDBName)
-            ' After the commit, the manager, the site and newApp are read again, so later edits do
+            ' After the commit, the manager, the site and currentApp are read again, so later edits do
             ' not run on objects from the committed instance.
             If site.Applications(oldVirtualPath) IsNot Nothing Then
                 Dim tmpApp As Application = site.Applications(oldVirtualPath)
@@ -228,13 +228,13 @@ Partial Public Class AutoUpdaterService
 
                 smgr = getServerManager(siteName)
                 site = getSite(smgr, siteName)
-                newApp = site.Applications(currentVirtualPath)
+                currentApp = site.Applications(currentVirtualPath)
             End If
 
 
             ' The pool name is read before anything moves. It is used to stop, restart and roll
             ' back the pool.
-            currentApppool = newApp.ApplicationPoolName
+            currentApppool = currentApp.ApplicationPoolName
 
             ' Progress runs from 90 to 98 in steps of 2, then is set to 100 on success or on
             ' error.
@@ -267,7 +267,7 @@ Partial Public Class AutoUpdaterService
                 Next
             End If
 
-            Dim wconfig As Microsoft.Web.Administration.Configuration = newApp.GetWebConfiguration()
+            Dim wconfig As Microsoft.Web.Administration.Configuration = currentApp.GetWebConfiguration()
             ' DisableCronJobs is read from the running version's config before its files move. It
             ' is passed to the new config so the new version keeps the same value, and it stays
             ' Nothing if the key is absent.

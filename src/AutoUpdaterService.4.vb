@@ -349,7 +349,7 @@ Partial Class AutoUpdaterService
     ''' </summary>
     Private Sub doSetCurrentVersion_undoRenameCurrentDatabase(masterConnectionString As String, currentDBName As String, oldDBName As String)
         Dim eMsg As String = Nothing
-        Dim smoCmd As String = ""
+        Dim cmdText As String = ""
         Try
             eMsg = "WelveTia.doSetCurrentVersion_undoRenameCurrentDatabase.Enter:currentDBName={0};oldDBName={1}"
             eMsg = String.Format(eMsg, currentDBName, oldDBName)
@@ -366,20 +366,20 @@ Partial Class AutoUpdaterService
                 ' take the database exclusively, and MULTI_USER reopens it under the new name.
                 ' Doubling "]" keeps a name inside its brackets, e.g. a]b becomes [a]]b]. A
                 ' null name becomes empty.
-                smoCmd = "ALTER DATABASE  [" & quotedOldName & "] SET SINGLE_USER WITH ROLLBACK IMMEDIATE;" &
+                cmdText = "ALTER DATABASE  [" & quotedOldName & "] SET SINGLE_USER WITH ROLLBACK IMMEDIATE;" &
                 "ALTER DATABASE [" & quotedOldName & "] MODIFY NAME = [" & quotedCurrentName & "];" &
                 "ALTER DATABASE  [" & quotedCurrentName & "] SET MULTI_USER WITH ROLLBACK IMMEDIATE;"
 
-                Dim smoCommand As New SqlClient.SqlCommand(smoCmd, conn)
+                Dim cmd As New SqlClient.SqlCommand(cmdText, conn)
                 conn.Open()
-                smoCommand.ExecuteNonQuery()
+                cmd.ExecuteNonQuery()
             End Using
             eMsg = "WelveTia.doSetCurrentVersion_undoRenameCurrentDatabase.End:currentDBName={0};oldDBName={1}"
             eMsg = String.Format(eMsg, currentDBName, oldDBName)
             Log(eMsg, EventLogEntryType.Information)
         Catch ex As Exception
             eMsg = "WelveTia.doSetCurrentVersion_undoRenameCurrentDatabase.End:currentDBName={0};oldDBName={1};SmoCmd={2},Exception={3}"
-            eMsg = String.Format(eMsg, currentDBName, oldDBName, smoCmd, ex.ToString())
+            eMsg = String.Format(eMsg, currentDBName, oldDBName, cmdText, ex.ToString())
             Log(eMsg, EventLogEntryType.Error)
             ' Only the message goes into the FaultException. The full exception and the SQL
             ' that was run are in the log entry above.
@@ -410,7 +410,7 @@ Partial Class AutoUpdaterService
 
     Private Sub doSetCurrentVersion_undoRenameNewDatabase(masterConnectionString As String, newDBName As String, currentDBName As String)
         Dim eMsg As String = Nothing
-        Dim smoCmd As String = ""
+        Dim cmdText As String = ""
         Try
             eMsg = "WelveTia.doSetCurrentVersion_undoRenameNewDatabase.Enter:newDBName={0};currentDBName={1}"
             eMsg = String.Format(eMsg, newDBName, currentDBName)
@@ -421,13 +421,13 @@ Partial Class AutoUpdaterService
                 Dim quotedNewName As String = If(newDBName, "").Replace("]", "]]")
                 ' The new release's database had taken the current name. It is renamed back to
                 ' newDBName here, and then dropped if this was a fresh install.
-                smoCmd = "ALTER DATABASE  [" & quotedCurrentName & "] SET SINGLE_USER WITH ROLLBACK IMMEDIATE;" &
+                cmdText = "ALTER DATABASE  [" & quotedCurrentName & "] SET SINGLE_USER WITH ROLLBACK IMMEDIATE;" &
                 "ALTER DATABASE [" & quotedCurrentName & "] MODIFY NAME = [" & quotedNewName & "];" &
                 "ALTER DATABASE  [" & quotedNewName & "] SET MULTI_USER WITH ROLLBACK IMMEDIATE;"
 
-                Dim smoCommand As New SqlClient.SqlCommand(smoCmd, conn)
+                Dim cmd As New SqlClient.SqlCommand(cmdText, conn)
                 conn.Open()
-                smoCommand.ExecuteNonQuery()
+                cmd.ExecuteNonQuery()
             End Using
             ' This comes after the rename, so the database is deleted under newDBName.
             If (Cfg.Operation = AutoUpdateOperation.eOperationInstallApplication) Then
@@ -439,7 +439,7 @@ Partial Class AutoUpdaterService
             Log(eMsg, EventLogEntryType.Information)
         Catch ex As Exception
             eMsg = "WelveTia.doSetCurrentVersion_undoRenameNewDatabase.End:newDBName={0};currentDBName={1};smoCmd={2},Exception={3}"
-            eMsg = String.Format(eMsg, newDBName, currentDBName, smoCmd, ex.ToString())
+            eMsg = String.Format(eMsg, newDBName, currentDBName, cmdText, ex.ToString())
             Log(eMsg, EventLogEntryType.Error)
             Throw New FaultException(ex.Message)
         End Try

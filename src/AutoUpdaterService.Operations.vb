@@ -250,11 +250,11 @@ Partial Public Class AutoUpdaterService
         Log("WelveTia.UpdateNewVersion.Exit:" & newVirtualPath, EventLogEntryType.Information)
     End Sub
 
-    Public Sub InstallApplication(ByVal projectNamee As String, ByVal siteName As String, ByVal physicalPath As String, ByVal virtualPath As String, ByVal packageName As String, ByVal packageRepoUrl As String, ByVal version As String, ByVal databaseName As String, ByVal additionalData As String, ByVal forceInstall As Boolean, Optional ByVal prereleaseVersions As Boolean = False) Implements IAutoUpdaterService.InstallApplication
+    Public Sub InstallApplication(ByVal projectName As String, ByVal siteName As String, ByVal physicalPath As String, ByVal virtualPath As String, ByVal packageName As String, ByVal packageRepoUrl As String, ByVal version As String, ByVal databaseName As String, ByVal additionalData As String, ByVal forceInstall As Boolean, Optional ByVal prereleaseVersions As Boolean = False) Implements IAutoUpdaterService.InstallApplication
         Try
-            Log(String.Format("WelveTia.InstallApplication.Enter:projectName={0};siteName={1};physicalPath={2};virtualPath={3};packageName={4};packageRepoUrl={5};version={6};databaseName={7};forceInstall={8}", projectNamee, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, forceInstall), EventLogEntryType.Information)
+            Log(String.Format("WelveTia.InstallApplication.Enter:projectName={0};siteName={1};physicalPath={2};virtualPath={3};packageName={4};packageRepoUrl={5};version={6};databaseName={7};forceInstall={8}", projectName, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, forceInstall), EventLogEntryType.Information)
             startOperation(AutoUpdateOperation.eOperationInstallApplication, forceInstall,
-                           Sub() doInstallApplication(projectNamee, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, additionalData, prereleaseVersions))
+                           Sub() doInstallApplication(projectName, siteName, physicalPath, virtualPath, packageName, packageRepoUrl, version, databaseName, additionalData, prereleaseVersions))
         Catch ex As Exception
             Log("WelveTia.InstallApplication.ERROR:" & ex.ToString(), EventLogEntryType.Error)
             Throw New FaultException("AutoUpdaterService.InstallApplication" + ":" + ex.Message)

@@ -145,20 +145,20 @@ Partial Public Class AutoUpdaterService
     Private Function endLockingProcesses(path As String, message As String) As String
         Dim s As String = ""
 
-        Dim ll = getFileHandles(path, True)
-        For Each fi In ll
-            s += "Process " + fi.pid.ToString() + " (" + fi.name + ") locks " + fi.path + vbCrLf
+        Dim fileHandles = getFileHandles(path, True)
+        For Each handle In fileHandles
+            s += "Process " + handle.pid.ToString() + " (" + handle.name + ") locks " + handle.path + vbCrLf
         Next
         Log(message & ".getFileHandles Info=" & s, EventLogEntryType.Warning)
 
-        For Each fi In ll
-            Dim p As Process = Process.GetProcessById(fi.pid)
+        For Each handle In fileHandles
+            Dim lockingProcess As Process = Process.GetProcessById(handle.pid)
             ' "." means the process is on this machine. Any other process is ended by name
             ' through WMI, which ends every process with that name there.
-            If p.MachineName = "." Then
-                localProcessKill(p)
+            If lockingProcess.MachineName = "." Then
+                localProcessKill(lockingProcess)
             Else
-                remoteProcessKill(p.MachineName, "", "", p.ProcessName)
+                remoteProcessKill(lockingProcess.MachineName, "", "", lockingProcess.ProcessName)
             End If
         Next
         Return s
@@ -169,7 +169,7 @@ Partial Public Class AutoUpdaterService
 
         Dim myProcess As Process = Nothing
         Try
-            Dim p As Integer = Process.GetCurrentProcess().Id
+            Dim currentProcessId As Integer = Process.GetCurrentProcess().Id
             Dim myProcessInfo As ProcessStartInfo = New ProcessStartInfo()
             myProcessInfo.FileName = "handle.exe"
             ' -accepteula stops the licence prompt from blocking a run that has no window.
@@ -180,7 +180,7 @@ Partial Public Class AutoUpdaterService
             myProcess = New Process()
             myProcess.StartInfo = myProcessInfo
             myProcess.Start()
-            Dim val As List(Of handleInfo) = New List(Of handleInfo)()
+            Dim fileHandles As List(Of handleInfo) = New List(Of handleInfo)()
 
             ' The output is read to the end before the process is disposed.
             Do Until myProcess.StandardOutput.EndOfStream
@@ -189,38 +189,38 @@ Partial Public Class AutoUpdaterService
                 ' A line such as "w3wp.exe pid: 1234 type: File 1A4: C:\site\a.dll" gives the name
                 ' "w3wp.exe", the pid 1234 and the path "C:\site\a.dll".
                 If s.Length > 0 AndAlso s.Contains("pid:") Then
-                    Dim x As handleInfo
-                    x.name = s.Substring(0, s.IndexOf("pid:")).Trim()
+                    Dim handle As handleInfo
+                    handle.name = s.Substring(0, s.IndexOf("pid:")).Trim()
                     s = s.Substring(s.IndexOf("pid:") + 4).TrimStart()
-                    x.pid = CInt(s.Substring(0, s.IndexOf("type:")).Trim())
+                    handle.pid = CInt(s.Substring(0, s.IndexOf("type:")).Trim())
                     s = s.Substring(s.IndexOf("type:") + 5).TrimStart()
                     ' This drops the handle value up to its colon, leaving only the path.
                     s = s.Substring(s.IndexOf(":") + 1).Trim()
-                    x.path = s
-                    Dim flag As Boolean = False
+                    handle.path = s
+                    Dim alreadyListed As Boolean = False
 
                     ' The list keeps one entry per pid, so a process holding several files is
                     ' ended only once.
-                    For i As Integer = 0 To val.Count - 1
-                        Dim hi As handleInfo = val(i)
-                        If hi.pid = x.pid Then
-                            flag = True
-                            If x.path.Length >= hi.path.Length Then Exit For
-                            hi.path = x.path
-                            val(i) = hi
+                    For i As Integer = 0 To fileHandles.Count - 1
+                        Dim listed As handleInfo = fileHandles(i)
+                        If listed.pid = handle.pid Then
+                            alreadyListed = True
+                            If handle.path.Length >= listed.path.Length Then Exit For
+                            listed.path = handle.path
+                            fileHandles(i) = listed
                             Exit For
                         End If
 
                     Next
 
                     ' The service's own pid is skipped so that it never ends itself.
-                    If Not flag AndAlso x.pid <> p AndAlso (IncludeW3wp Or Not x.name.ToLower().Contains("w3wp")) Then
-                        val.Add(x)
+                    If Not alreadyListed AndAlso handle.pid <> currentProcessId AndAlso (IncludeW3wp Or Not handle.name.ToLower().Contains("w3wp")) Then
+                        fileHandles.Add(handle)
                     End If
                 End If
             Loop
 
-            Return val
+            Return fileHandles
         Catch ex As Exception
             Throw ex
         Finally
